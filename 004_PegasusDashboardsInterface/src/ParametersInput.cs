@@ -1,0 +1,6 @@
+using System.Data.OleDb;
+using System.Xml.Serialization;
+
+namespace Pegasus.DashboardsInterface
+{
+}

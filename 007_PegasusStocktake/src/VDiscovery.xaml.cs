@@ -1,0 +1,48 @@
+using System;
+using System.Windows;
+using System.Windows.Input;
+using GalaSoft.MvvmLight.Messaging;
+
+namespace Pegasus.Stocktake
+{
+    /// <summary>
+    /// Interaction logic for VDiscovery.xaml
+    /// </summary>
+    public partial class VDiscovery : Window
+    {
+        public VDiscovery()
+        {
+            InitializeComponent();
+            Messenger.Default.Register<NotificationMessage>(this, (nm) => ReceiveMessage(nm));
+            Closing += (s, e) => ViewModelLocator.ClearDiscovery();
+            txtBatchSerial.Focus();
+        }
+
+        public void ReceiveMessage(NotificationMessage message)
+        {
+            // Must precede the generic "This¬" test, which would otherwise forward it. Messages
+            // from other view models are ignored.
+            if (message.Notification == "This¬FocusSelect" && message.Sender == DataContext)
+            {
+                // Focusing elsewhere first makes the batch box regain focus even if it already has
+                // it.
+                cmdAdd.Focus();
+                txtBatchSerial.Focus();
+            }
+            else if (message.Notification.StartsWith("This¬") && message.Sender == DataContext)
+            {
+                SUtilities.Broadcast(this, message.Notification.Substring(5));
+            }
+        }
+
+        private void ShowHelp(object sender, ExecutedRoutedEventArgs e)
+        {
+            SUtilities.Broadcast(this, "Help¬Discovery");
+        }
+
+        private void ShowHelp(object sender, RoutedEventArgs e)
+        {
+            SUtilities.Broadcast(this, "Help¬Discovery");
+        }
+    }
+}
