@@ -53,6 +53,7 @@ namespace Pegasus.PWX
         }
     }
 
+    [Serializable]
     public class PWXEntityModifyException : Exception
     {
         public PWXEntityModifyException() { }
@@ -85,6 +86,7 @@ namespace Pegasus.PWX
             : base(info, context) { }
     }
 
+    [Serializable]
     public class PWXException : Exception
     {
         public PWXException() { }
@@ -99,6 +101,7 @@ namespace Pegasus.PWX
             : base(info, context) { }
     }
 
+    [Serializable]
     public class PWXPropertySetException : Exception
     {
         public PWXPropertySetException() { }
