@@ -184,7 +184,7 @@ Public Class Functions
 
         Try
 
-            Registry.LocalMachine.DeleteSubKey("Software\ElriRex\WinDIP Enterprise\Client")
+            Registry.LocalMachine.DeleteSubKey("Software\GaltaLor Ltd\WinDIP Enterprise\Client")
 
         Catch ex As System.Security.SecurityException
             stringfile = CurrentInstall.ServerPath + "Installation Faults.LOG"
