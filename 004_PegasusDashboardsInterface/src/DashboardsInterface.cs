@@ -7,7 +7,6 @@ namespace Pegasus.DashboardsInterface
   using System.Linq;
   using System.Text;
 
-  using Pegasus.Common;
 
   /// <summary>
   /// Facade over the XML-backed settings used by the dashboard admin tool. Public collections are
