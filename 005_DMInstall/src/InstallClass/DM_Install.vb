@@ -117,6 +117,13 @@ Namespace InstallClass
         End Property
 
         ''' <summary>
+        ''' Outcome of a step, kept in Result.
+        ''' </summary>
+        Public Enum eResult
+            Success = 0
+            Failure = -1
+        End Enum
+        ''' <summary>
         ''' Each value is a single bit, so a combination such as Upgrade Or Fault = 10 can still be
         ''' told apart.
         ''' </summary>
