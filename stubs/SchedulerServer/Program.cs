@@ -1,0 +1,152 @@
+// Stand-in for the scheduler service: a console host of Pegasus.Scheduler.ISchedulerMessage over
+// WCF net.tcp (security none) on 127.0.0.1, working from its own data folder.
+//   SchedulerServer <port> <version> <data folder>
+// Serves net.tcp://127.0.0.1:<port>/Scheduler until it is stopped (Ctrl+C or kill).
+// - GetServiceVersion answers the version given; IsConfigured is "True" while the data folder exists.
+// - RunCommand logs the command and its parameters here and answers success, or failure when not
+//   configured.
+// - ConvertFile re-encodes a Windows-1252 text file as UTF-8 (the real conversion is not known).
+// - The batch calls read and update <data folder>/batches.txt, one item a line:
+//   <batch id>,<reference>,<status letter>,<details>   (R ready, S sent, F failed)
+//   ResendMessages takes "<batch id>:<reference>" pairs separated by ";" and sets them back to R.
+//   An unknown batch or reference is a fault.
+using System;
+using System.Collections.Generic;
+using System.IO;
+using System.Linq;
+using System.ServiceModel;
+using System.ServiceModel.Description;
+using System.Text;
+using System.Threading;
+using Pegasus.Scheduler;
+
+namespace SchedulerServer
+{
+    [ServiceBehavior(InstanceContextMode = InstanceContextMode.Single, ConcurrencyMode = ConcurrencyMode.Single)]
+    class SchedulerService : ISchedulerMessage
+    {
+        readonly string version;
+        readonly string dataFolder;
+
+        public SchedulerService(string version, string dataFolder)
+        {
+            this.version = version;
+            this.dataFolder = dataFolder;
+        }
+
+        string BatchesFile => Path.Combine(dataFolder, "batches.txt");
+
+        public string GetServiceVersion() => version;
+
+        public string IsConfigured() => Directory.Exists(dataFolder).ToString();
+
+        public SimpleMessage RunCommand(string commandName, NamedStringsMessage parameters)
+        {
+            var items = parameters?.Items ?? new Dictionary<string, string>();
+            Console.WriteLine("RunCommand " + commandName);
+            foreach (var item in items)
+                Console.WriteLine("  " + item.Key + " = " + item.Value);
+
+            if (!Directory.Exists(dataFolder))
+                return new SimpleMessage { Success = false, MessageText = "The scheduler is not configured." };
+            return new SimpleMessage { Success = true, MessageText = commandName + " run with " + items.Count + " parameters." };
+        }
+
+        public string ConvertFile(string fileNameIn, string fileNameOut)
+        {
+            Console.WriteLine("ConvertFile " + fileNameIn + " -> " + fileNameOut);
+            if (!File.Exists(fileNameIn))
+                return "Input file not found: " + fileNameIn;
+            try
+            {
+                File.WriteAllText(fileNameOut, File.ReadAllText(fileNameIn, Encoding.GetEncoding(1252)), new UTF8Encoding(false));
+                return true.ToString();
+            }
+            catch (Exception e) { return e.Message; }
+        }
+
+        class Item
+        {
+            public int Batch;
+            public string Reference, Status, Details;
+        }
+
+        List<Item> ReadBatches()
+        {
+            if (!File.Exists(BatchesFile))
+                return new List<Item>();
+            return File.ReadAllLines(BatchesFile).Where(l => l.Trim() != string.Empty)
+                .Select(l => l.Split(new[] { ',' }, 4))
+                .Select(f => new Item { Batch = int.Parse(f[0]), Reference = f[1].Trim(), Status = f[2].Trim(), Details = f.Length > 3 ? f[3] : string.Empty })
+                .ToList();
+        }
+
+        List<Item> BatchItems(List<Item> all, int batchId)
+        {
+            var items = all.Where(i => i.Batch == batchId).ToList();
+            if (items.Count == 0)
+                throw new FaultException("Unknown batch " + batchId + ".");
+            return items;
+        }
+
+        Item FindItem(List<Item> all, int batchId, string reference)
+        {
+            return BatchItems(all, batchId).FirstOrDefault(i => i.Reference == reference)
+                ?? throw new FaultException("Unknown reference " + reference + " in batch " + batchId + ".");
+        }
+
+        public string GetBatchStatusCounts(int batchId)
+        {
+            return string.Join(",", BatchItems(ReadBatches(), batchId).GroupBy(i => i.Status).OrderBy(g => g.Key)
+                .Select(g => g.Key + "=" + g.Count()));
+        }
+
+        public string GetBatchItems(int batchId, string statusCode)
+        {
+            return string.Join(",", BatchItems(ReadBatches(), batchId)
+                .Where(i => string.IsNullOrEmpty(statusCode) || i.Status == statusCode).Select(i => i.Reference));
+        }
+
+        public string GetItemDetails(int batchId, string reference)
+        {
+            var item = FindItem(ReadBatches(), batchId, reference);
+            return item.Status + "," + item.Details;
+        }
+
+        public string ResendMessages(string batchesAndReferences)
+        {
+            Console.WriteLine("ResendMessages " + batchesAndReferences);
+            var all = ReadBatches();
+            var chosen = batchesAndReferences.Split(new[] { ';' }, StringSplitOptions.RemoveEmptyEntries)
+                .Select(pair => pair.Split(':'))
+                .Select(pair => FindItem(all, int.Parse(pair[0]), pair[1].Trim()))
+                .ToList();
+            foreach (var item in chosen)
+                item.Status = "R";
+            File.WriteAllLines(BatchesFile, all.Select(i => i.Batch + "," + i.Reference + "," + i.Status + "," + i.Details));
+            return chosen.Count.ToString();
+        }
+    }
+
+    static class Program
+    {
+        static int Main(string[] args)
+        {
+            if (args.Length != 3 || !int.TryParse(args[0], out int port))
+            {
+                Console.Error.WriteLine("usage: SchedulerServer <port> <version> <data folder>");
+                return 2;
+            }
+
+            var address = "net.tcp://127.0.0.1:" + port + "/Scheduler";
+            var host = new ServiceHost(new SchedulerService(args[1], Path.GetFullPath(args[2])));
+            host.AddServiceEndpoint(typeof(ISchedulerMessage), new NetTcpBinding(SecurityMode.None), address);
+            // The client never closes its channels, so every one of them holds a session here.
+            host.Description.Behaviors.Add(new ServiceThrottlingBehavior { MaxConcurrentSessions = 10000, MaxConcurrentCalls = 100 });
+            host.Open();
+            Console.WriteLine("Scheduler stand-in " + args[1] + " listening on " + address);
+            Thread.Sleep(Timeout.Infinite);
+            return 0;
+        }
+    }
+}
