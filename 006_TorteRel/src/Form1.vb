@@ -29,30 +29,36 @@ Public Class Form1
 
     ''' <summary>
     ''' Assumes the designer's five items exist at indexes 0 to 4. Image 2 is the "not yet checked"
-    ''' icon. Setting UseItemStyleForSubItems back to True drops the blue underlined style a failure
-    ''' applied, which also stops MouseMove from treating the row as clickable.
+    ''' icon. Setting UseItemStyleForSubItems back to True and resetting the result sub-item's style
+    ''' drop the blue underlined style a failure applied, which also stops MouseMove from treating
+    ''' the row as clickable.
     ''' </summary>
     Private Sub ResetChecks()
 
         lstChecks.Items(0).ImageIndex = 2
         lstChecks.Items(0).SubItems(1).Text = "Unchecked..."
         lstChecks.Items(0).UseItemStyleForSubItems = True
+        lstChecks.Items(0).SubItems(1).ResetStyle()
 
         lstChecks.Items(1).ImageIndex = 2
         lstChecks.Items(1).SubItems(1).Text = "Unchecked..."
         lstChecks.Items(1).UseItemStyleForSubItems = True
+        lstChecks.Items(1).SubItems(1).ResetStyle()
 
         lstChecks.Items(2).ImageIndex = 2
         lstChecks.Items(2).SubItems(1).Text = "Unchecked..."
         lstChecks.Items(2).UseItemStyleForSubItems = True
+        lstChecks.Items(2).SubItems(1).ResetStyle()
 
         lstChecks.Items(3).ImageIndex = 2
         lstChecks.Items(3).SubItems(1).Text = "Unchecked..."
         lstChecks.Items(3).UseItemStyleForSubItems = True
+        lstChecks.Items(3).SubItems(1).ResetStyle()
 
         lstChecks.Items(4).ImageIndex = 2
         lstChecks.Items(4).SubItems(1).Text = "Unchecked..."
         lstChecks.Items(4).UseItemStyleForSubItems = True
+        lstChecks.Items(4).SubItems(1).ResetStyle()
 
         pbProgress.Value = 0
         ' Lets the list repaint before the checks block the UI thread.
