@@ -260,13 +260,13 @@ namespace Pegasus.DashboardsInterface
       }
 
     /// <summary>
-    /// Copies the edited item back only if the editor rewrote dashboarditems.xml since
+    /// Copies the edited item back only if the editor rewrote DashboardItems.xml since
     /// ChartEditStart recorded its time. Derivation and ServerSideFilters are taken from the live
     /// item because the working copy had its filters removed before it was written.
     /// </summary>
     [STAThread]  public void ChartEditEnd (string Id)
       {
-      if (File.GetLastWriteTime(Path.Combine(EditPath, "dashboarditems.xml")) != EditTime)
+      if (File.GetLastWriteTime(Path.Combine(EditPath, "DashboardItems.xml")) != EditTime)
         {
         DashboardItems FromItems = (DashboardItems)Utilities.Load(typeof(DashboardItems), EditPath);
         DashboardItem Item = DashboardItems.Find(Id);
@@ -302,7 +302,7 @@ namespace Pegasus.DashboardsInterface
         return;
 
       Directory.CreateDirectory(EditPath);
-      File.Copy(Path.Combine(DataPath, "application.xml"), Path.Combine(EditPath, "application.xml"), true);
+      File.Copy(Path.Combine(DataPath, "Application.xml"), Path.Combine(EditPath, "Application.xml"), true);
 
       // Filters are cleared just for the copy so the editor never sees them, then restored so the
       // in-memory item is unchanged. ChartEditEnd puts them back from the live item.
@@ -311,7 +311,7 @@ namespace Pegasus.DashboardsInterface
       DashboardItems.Copy(Id, EditPath);
       DashboardItem.ServerSideFilters = ServerSideFilters;
 
-      File.Copy(Path.Combine(DataPath, "dashboards.xml"), Path.Combine(EditPath, "dashboards.xml"), true);
+      File.Copy(Path.Combine(DataPath, "Dashboards.xml"), Path.Combine(EditPath, "Dashboards.xml"), true);
 
       DataConnectors DataConnections = (DataConnectors)Utilities.Load(typeof(DataConnectors), DataPath);
       DataConnections.Copy(EditPath);
@@ -324,11 +324,11 @@ namespace Pegasus.DashboardsInterface
       Utilities.Save(DataSources, EditPath);
       DataSource.ADO.SqlSelect = SqlSelect;
 
-      File.Copy(Path.Combine(DataPath, "filters.xml"), Path.Combine(EditPath, "filters.xml"), true);
+      File.Copy(Path.Combine(DataPath, "Filters.xml"), Path.Combine(EditPath, "Filters.xml"), true);
 
-      // Must run last, after dashboarditems.xml is written, so ChartEditEnd can detect an editor
+      // Must run last, after DashboardItems.xml is written, so ChartEditEnd can detect an editor
       // save by comparing write times.
-      EditTime = File.GetLastWriteTime(Path.Combine(EditPath, "dashboarditems.xml"));
+      EditTime = File.GetLastWriteTime(Path.Combine(EditPath, "DashboardItems.xml"));
       }
 
     /// <summary>
@@ -975,7 +975,7 @@ namespace Pegasus.DashboardsInterface
       {
       if (Drilldown.ExtractDetail(',', 1) == "item")
         {
-        string Id = Drilldown.ExtractDetail(',', 2);
+        string Id = Drilldown.ExtractDetail('[', 0).ExtractDetail(',', 2);
         DashboardItem DashboardItem = DashboardItems.Find(Id);
 
         if (DashboardItem != null)
