@@ -1,5 +1,4 @@
 using System;
-using Pegasus.Common;
 
 namespace Pegasus.Stocktake
 {

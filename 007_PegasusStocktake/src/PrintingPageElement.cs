@@ -1,4 +1,3 @@
-using Pegasus.Common;
 using System;
 using System.Collections.Generic;
 using System.Windows;

@@ -1,5 +1,3 @@
-using Pegasus.Common;
-using Pegasus.Common.Manager;
 using System;
 using System.Collections.Generic;
 using System.Linq;

@@ -1,5 +1,3 @@
-using Pegasus.Common;
-using Pegasus.Pickings2;
 using System;
 using System.Collections.Generic;
 using System.Globalization;

@@ -2,6 +2,18 @@ using System.Windows.Forms;
 
 namespace Pegasus.Stocktake
 {
+    public enum MessageIcon { Information, Question }
+
+    public enum MessageResult { OK, Cancel }
+
+    static class SConstants
+    {
+        /// <summary>
+        /// The default button's index in the dialog's captions.
+        /// </summary>
+        public enum ePegMessageBoxDefault { First = 0, Second = 1 }
+    }
+
     static class SStandardDialogs
     {
         /// <summary>
@@ -29,6 +41,14 @@ namespace Pegasus.Stocktake
             return clickedButton;
         }
 
+        /// <summary>
+        /// The icon is not shown: SimpleDialog has no place for one.
+        /// </summary>
+        public static MessageResult MessageBoxOKCancel(string titleText, string messageText, MessageIcon icon)
+        {
+            return MessageBoxOKCancel(titleText, messageText, 0) == 0 ? MessageResult.OK : MessageResult.Cancel;
+        }
+
         public static int MessageBoxOKOnly(string titleText, string messageText)
         {
             int clickedButton = 0;
@@ -49,6 +69,21 @@ namespace Pegasus.Stocktake
             simpleDialog.Close();
 
             return clickedButton;
+        }
+
+        public static int MessageBoxYesNo(string titleText, string messageText, SConstants.ePegMessageBoxDefault defaultButton)
+        {
+            return MessageBoxYesNo(titleText, messageText, (int)defaultButton);
+        }
+
+        /// <summary>
+        /// Shows Yes and No with the button set's value as the default index, and returns the
+        /// clicked index as the result: for OKCancel (1) No is the default, Yes (0) gives None and
+        /// No (1) gives OK.
+        /// </summary>
+        public static System.Windows.MessageBoxResult MessageBoxYesNo(string titleText, string messageText, System.Windows.MessageBoxButton buttons)
+        {
+            return (System.Windows.MessageBoxResult)MessageBoxYesNo(titleText, messageText, (int)buttons);
         }
 
         static internal void NotYetImplemented()

@@ -1,5 +1,4 @@
 using GalaSoft.MvvmLight.Messaging;
-using Pegasus.Opera3;
 using System;
 using System.Collections.Generic;
 using System.Data;

@@ -2,8 +2,10 @@ using GalaSoft.MvvmLight.Messaging;
 using Microsoft.Win32;
 using System;
 using System.Collections.Generic;
+using System.ComponentModel;
 using System.IO;
 using System.Linq;
+using System.Linq.Expressions;
 
 namespace Pegasus.Stocktake {
     /// <summary>
@@ -292,6 +294,25 @@ namespace Pegasus.Stocktake {
             output = String.Join(",", subtracted);
 
             return output;
+        }
+
+        /// <summary>
+        /// Sorts by the property the grid's sort description names, in its direction.
+        /// </summary>
+        internal static IOrderedQueryable<T> OrderBy<T>(this IQueryable<T> source, SortDescription sort) {
+            return SortBy(source, sort, "OrderBy");
+        }
+
+        internal static IOrderedQueryable<T> ThenBy<T>(this IOrderedQueryable<T> source, SortDescription sort) {
+            return SortBy(source, sort, "ThenBy");
+        }
+
+        private static IOrderedQueryable<T> SortBy<T>(IQueryable<T> source, SortDescription sort, string method) {
+            ParameterExpression item = Expression.Parameter(typeof(T), "x");
+            MemberExpression property = Expression.Property(item, sort.PropertyName);
+            string name = method + (sort.Direction == ListSortDirection.Descending ? "Descending" : string.Empty);
+            MethodCallExpression call = Expression.Call(typeof(Queryable), name, new[] { typeof(T), property.Type }, source.Expression, Expression.Quote(Expression.Lambda(property, item)));
+            return (IOrderedQueryable<T>)source.Provider.CreateQuery<T>(call);
         }
 
     }

@@ -192,7 +192,7 @@ namespace Pegasus.Stocktake
                     // The expected quantity is shown using the summary's factor and decimal
                     // places. The counted quantity starts empty so an uncounted line stays blank.
                     thisDetail.QtyExisting = new CQty((double)thisDetail.Existing, thisDetail.Factor, thisDetail.DPs);
-                    thisDetail.QtyCounted = new CQty(null, thisDetail.Factor, thisDetail.DPs);
+                    thisDetail.QtyCounted = new CQty((double?)null, thisDetail.Factor, thisDetail.DPs);
                     thisDetail.Status = "P";
                     thisDetail.Bin = summary.Bin;
                     SDetails.AddDetail(thisDetail);
@@ -217,7 +217,7 @@ namespace Pegasus.Stocktake
                         thisDetail.Factor = summary.Factor;
                         thisDetail.DPs = summary.DPs;
                         thisDetail.QtyExisting = new CQty((double)thisDetail.Existing, thisDetail.Factor, thisDetail.DPs);
-                        thisDetail.QtyCounted = new CQty(null, thisDetail.Factor, thisDetail.DPs);
+                        thisDetail.QtyCounted = new CQty((double?)null, thisDetail.Factor, thisDetail.DPs);
                         thisDetail.Warehouse = summary.Warehouse;
                         thisDetail.Description = stockitem.Description;
                         thisDetail.Status = "P";

@@ -85,7 +85,7 @@ namespace Pegasus.Stocktake
                         else
                         {
                             CBatchSerial t = writebackItem.TraceableNumbers.Find(y => y.ID == oneConflict.TraceableID);
-                            t.QtyChosen.QtyRaw = oneConflict.Chosen.QtyRaw;
+                            t.Chosen = (decimal?)oneConflict.Chosen.QtyRaw;
                             t.Status = "A";
                         }
                         // Several conflict lines can share one summary, so each summary is added

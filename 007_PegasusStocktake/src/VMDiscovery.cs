@@ -215,7 +215,7 @@ namespace Pegasus.Stocktake
             }
             else
             {
-                Quantity = new CQty(null, qtyFactor, qtyDPs);
+                Quantity = new CQty((double?)null, qtyFactor, qtyDPs);
             }
             Location = DefaultLocation;
             Observations = string.Empty;

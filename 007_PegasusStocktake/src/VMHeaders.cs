@@ -202,6 +202,7 @@ namespace Pegasus.Stocktake
 				backingSelectedID		= -1;
 				if (HeaderList.Count > 0)
 					backingSelectedID	= HeaderList[0].ID;
+				SGlobals.ActiveHeader	= backingSelectedID;
 				RaisePropertyChanged("SelectedID");
 
 				RaisePropertyChanged("CanView");

@@ -19,8 +19,8 @@ namespace Pegasus.Stocktake
     /// </summary>
     private bool isLoading = true;
     /// <summary>
-    /// Set only by DoAccept so the window-close handler skips the cancel prompt and keeps the
-    /// ticks.
+    /// Set by DoAccept so the window-close handler skips the cancel prompt and keeps the ticks;
+    /// cleared whenever the picker is set up for a stocktake.
     /// </summary>
     private bool isAccepting = false;
     public List<COperaStockItem> ItemList { get; private set; }
@@ -63,6 +63,7 @@ namespace Pegasus.Stocktake
 
     internal void SetOperaDetails(string details)
     {
+      isAccepting = false;
       // The first two characters must be digits and the string must hold at least three
       // characters, or this throws.
       int stocktakeType = int.Parse(details[0].ToString() + details[1].ToString());
@@ -110,6 +111,7 @@ namespace Pegasus.Stocktake
     /// </summary>
     internal void ReuseOperaDetails()
     {
+      isAccepting = false;
       FillFilterCombos();
       FillMainList();
       foreach (COperaStockItem stockItem in ItemList)

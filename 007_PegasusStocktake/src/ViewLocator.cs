@@ -105,12 +105,6 @@ namespace Pegasus.Stocktake
                         lWindow.Owner = (Window)argMessage.Sender;
                         ViewModelLocator.DataEntryStatic.SetWorksheetID(int.Parse(lsarray[2]));
                         break;
-                    case "DataEntryStockItems":
-                        lWindow = new VDataEntry();
-                        lWindow.Owner = (Window)argMessage.Sender;
-                        // The item IDs are passed on as the raw third segment, without parsing.
-                        ViewModelLocator.DataEntryStatic.SetItemIDs(lsarray[2]);
-                        break;
                     case "SheetCreateWorksheet":
                         lWindow = new VSheetCreate();
                         lWindow.Owner = (Window)argMessage.Sender;

@@ -219,7 +219,7 @@ namespace Pegasus
           SPreferences.SetPreference("Database", "Version", "1.20.00");
           SUpdateDataStructures.UpgradeText = string.Format("Database '{0}' on '{1}' set to Version 1.20.00", databaseName, serverName);
           updated = true;
-          dbVersion = "1.10.00";
+          dbVersion = "1.20.00";
         }
 
 
