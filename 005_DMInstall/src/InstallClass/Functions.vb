@@ -1724,6 +1724,7 @@ Retry_File:
 
         End Try
 
+        If CurrentInstall.Result = InstallState.eResult.Failure Then Return CurrentInstall
         CurrentInstall = UpdateIcons(CurrentInstall)
         CurrentInstall = AddShares(CurrentInstall)
         CurrentInstall = RegisterClientControls(CurrentInstall)
