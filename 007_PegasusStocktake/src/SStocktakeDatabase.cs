@@ -69,8 +69,9 @@ namespace Pegasus.Stocktake {
 
         private static void OpenConnection() {
             if (!connectionOpened) {
-                // If Open throws, the flag stays false, so the next call retries.
-                connection.Open();
+                // If Open throws, the connection is dropped, so the next call rebuilds it from the
+                // settings (the connection window may have changed them).
+                try { connection.Open(); } catch { connectionDefined = false; throw; }
                 connectionOpened = true;
             }
         }

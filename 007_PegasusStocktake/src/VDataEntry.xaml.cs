@@ -20,7 +20,17 @@ namespace Pegasus.Stocktake
 
         public void ReceiveMessage(NotificationMessage message)
         {
-            if (message.Notification.StartsWith("This¬") && message.Sender == DataContext)
+            if (message.Notification == "This¬PickFirst" && message.Sender == DataContext)
+            {
+                if (gridItems.Items.Count > 0)
+                    gridItems.SelectedIndex = 0;
+            }
+            else if (message.Notification == "DataEntryItemsRepaint" && message.Sender == DataContext)
+            {
+                gridItems.CommitEdit(System.Windows.Controls.DataGridEditingUnit.Row, true);
+                gridItems.Items.Refresh();
+            }
+            else if (message.Notification.StartsWith("This¬") && message.Sender == DataContext)
             {
                 SUtilities.Broadcast(this, message.Notification.Substring(5));
             }

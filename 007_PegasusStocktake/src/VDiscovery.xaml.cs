@@ -28,6 +28,8 @@ namespace Pegasus.Stocktake
                 // it.
                 cmdAdd.Focus();
                 txtBatchSerial.Focus();
+                // The view model adds to the same list, so the grid is told to show the new item.
+                gridItems.Items.Refresh();
             }
             else if (message.Notification.StartsWith("This¬") && message.Sender == DataContext)
             {

@@ -185,6 +185,7 @@ namespace Pegasus.Stocktake
             RaisePropertyChanged("SheetList");
             RaisePropertyChanged("SelectedMode");
             RaisePropertyChanged("SelectedSheet");
+            RaisePropertyChanged("SummaryList");
         }
 
         private void RefreshList()

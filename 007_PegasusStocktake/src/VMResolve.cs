@@ -1,0 +1,81 @@
+using System.Collections.Generic;
+using GalaSoft.MvvmLight;
+using GalaSoft.MvvmLight.Command;
+
+namespace Pegasus.Stocktake
+{
+    /// <summary>
+    /// View model for resolving discrepancies: one line per summary ("S&lt;id&gt;") or per batch or
+    /// serial number of a summary ("T&lt;summary&gt;|&lt;traceable&gt;"), as VMSummaries.DoResolve sends them.
+    /// Accept applies the chosen quantities as accepted ("A").
+    /// </summary>
+    public class VMResolve : ViewModelBase
+    {
+        public List<CResolve> ResolveItems { get; private set; }
+        public RelayCommand CommandAccept { get; private set; }
+        public RelayCommand CommandExit { get; private set; }
+
+        public VMResolve()
+        {
+            if (!IsInDesignMode)
+            {
+                CommandAccept = new RelayCommand(DoAccept);
+                CommandExit = new RelayCommand(DoExit);
+            }
+        }
+
+        internal void SetItemIDs(string commaSeparatedIDs)
+        {
+            // CResolve reads the details of each summary.
+            SDetails.LoadDetailsForHeader(SGlobals.ActiveHeader);
+            ResolveItems = new List<CResolve>();
+            foreach (string item in commaSeparatedIDs.Split(','))
+            {
+                if (item.StartsWith("S"))
+                {
+                    ResolveItems.Add(new CResolve(SSummaries.GetSummary(int.Parse(item.Substring(1)))));
+                }
+                else if (item.StartsWith("T"))
+                {
+                    string[] ids = item.Substring(1).Split('|');
+                    ResolveItems.Add(new CResolve(SSummaries.GetSummary(int.Parse(ids[0])), int.Parse(ids[1])));
+                }
+            }
+            RaisePropertyChanged("ResolveItems");
+        }
+
+        private void DoAccept()
+        {
+            List<CSummary> changed = new List<CSummary>();
+            foreach (CResolve line in ResolveItems.FindAll(x => x.Changed && x.Chosen.QtyRaw != null))
+            {
+                CSummary summary = SSummaries.GetSummary(line.ID);
+                if (line.TraceableID == null)
+                {
+                    summary.ChosenCount = (decimal)line.Chosen.QtyRaw.Value;
+                    summary.Status = "A";
+                }
+                else
+                {
+                    CBatchSerial traceable = summary.TraceableNumbers.Find(x => x.ID == line.TraceableID);
+                    traceable.Chosen = (decimal)line.Chosen.QtyRaw.Value;
+                    traceable.Status = "A";
+                    // The summary is accepted once none of its numbers still needs resolution.
+                    if (!summary.TraceableNumbers.Exists(x => x.NeedsResolution))
+                        summary.Status = "A";
+                }
+                if (!changed.Contains(summary))
+                    changed.Add(summary);
+            }
+            foreach (CSummary summary in changed)
+                SSummaries.UpdateSummary(summary);
+            SWorksheets.RecalcAndUpdateWorksheets(changed);
+            SUtilities.Broadcast(this, "This¬Close");
+        }
+
+        private void DoExit()
+        {
+            SUtilities.Broadcast(this, "This¬Close");
+        }
+    }
+}
