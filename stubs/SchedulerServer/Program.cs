@@ -22,7 +22,7 @@ using Pegasus.Scheduler;
 
 namespace SchedulerServer
 {
-    [ServiceBehavior(InstanceContextMode = InstanceContextMode.Single, ConcurrencyMode = ConcurrencyMode.Single)]
+    [ServiceBehavior(InstanceContextMode = InstanceContextMode.Single, ConcurrencyMode = ConcurrencyMode.Single, IncludeExceptionDetailInFaults = true)]
     class SchedulerService : ISchedulerMessage
     {
         readonly string version;
