@@ -1,4 +1,6 @@
 using System;
+using System.Data.SqlClient;
+using System.Diagnostics;
 using System.IO;
 using System.Linq;
 using Pegasus.DashboardsInterface;
@@ -27,6 +29,49 @@ namespace Pegasus.DashboardsInterface.Tests
         static DashboardsInterface Open(string Folder, string Server = "localhost")
         {
             return new DashboardsInterface(Folder, "company", Server);
+        }
+
+        static string SqlServer;
+
+        // The SQL Server stand-in (stubs/SqlServer, built with the solution) on a free port, with a
+        // company database holding a customers table; the OLE DB stand-in logs in through OLEDB_SQLCLIENT.
+        static DashboardsInterface OpenDb(string Folder)
+        {
+            if (SqlServer == null)
+            {
+                string Root = AppDomain.CurrentDomain.BaseDirectory;
+                while (!Directory.Exists(Path.Combine(Root, "stubs", "SqlServer", "bin")))
+                    Root = Path.GetDirectoryName(Root.TrimEnd('/'));
+                string Dll = Directory.GetFiles(Path.Combine(Root, "stubs", "SqlServer", "bin"), "SqlServer.dll", SearchOption.AllDirectories)[0];
+                string Data = Path.Combine(Path.GetTempPath(), "dashdb" + Guid.NewGuid().ToString("N"));
+                Process Process = Process.Start(new ProcessStartInfo("dotnet", string.Format("\"{0}\" 0 \"{1}\" dash:Dash1word", Dll, Data)) { UseShellExecute = false, RedirectStandardOutput = true });
+                EventHandler Stop = (Sender, Args) => { try { Process.Kill(); } catch (Exception) { } };
+                AppDomain.CurrentDomain.DomainUnload += Stop;
+                AppDomain.CurrentDomain.ProcessExit += Stop;
+                string Server = Process.StandardOutput.ReadLine().Split(' ').Last();
+                Environment.SetEnvironmentVariable("OLEDB_SQLCLIENT", "Data Source=" + Server + ";User ID=dash;Password=Dash1word");
+
+                Run("master", "CREATE DATABASE company");
+                Run("company", "CREATE TABLE customers (account varchar(8), name varchar(40), region varchar(20), balance numeric(12,2), orders int, opened datetime)");
+                Run("company", "INSERT INTO customers VALUES (@Account, @Name, @Region, @Balance, @Orders, @Opened)", "A1", "Alpha", "North", 120.5, 4, new DateTime(2024, 1, 2));
+                Run("company", "INSERT INTO customers VALUES (@Account, @Name, @Region, @Balance, @Orders, @Opened)", "B2", "Beta", "South", -30.0, 1, new DateTime(2024, 2, 3));
+                Run("company", "INSERT INTO customers VALUES (@Account, @Name, @Region, @Balance, @Orders, @Opened)", "C3", "Gamma", "North", 0.0, 0, new DateTime(2024, 3, 4));
+                SqlServer = Server;
+            }
+            return Open(Folder, SqlServer);
+        }
+
+        static void Run(string Database, string Sql, params object[] Values)
+        {
+            using (SqlConnection Connection = new SqlConnection(Environment.GetEnvironmentVariable("OLEDB_SQLCLIENT") + ";Initial Catalog=" + Database))
+            {
+                Connection.Open();
+                SqlCommand Command = new SqlCommand(Sql, Connection);
+                string[] Names = { "@Account", "@Name", "@Region", "@Balance", "@Orders", "@Opened" };
+                for (int Index = 0; Index < Values.Length; Index++)
+                    Command.Parameters.AddWithValue(Names[Index], Values[Index]);
+                Command.ExecuteNonQuery();
+            }
         }
 
         static string D(params string[] Parts)
@@ -235,6 +280,58 @@ namespace Pegasus.DashboardsInterface.Tests
             File.SetLastWriteTime(Items, DateTime.Now.AddMinutes(1));
             Dashboards.ChartEditEnd("6001");
             Assert.Equal("Customer Balances (edited)", Open(Folder).GetDashboardItemTitle("6001"));
+        }
+
+        [Fact]
+        public void UpdateDashboardItemDataDetails_BuildsTheGridFromTheDatabase()
+        {
+            string Folder = NewFolder();
+            DashboardsInterface Dashboards = OpenDb(Folder);
+            Dashboards.AddDashboardItem(D("cust1", "Customers", "", "6001"));
+            Dashboards.UpdateDashboardItemDataDetails("cust1", "Select region, name, orders, opened From customers", "", "", "", "#", true, false);
+
+            Dashboards = Open(Folder);
+            Grid Grid = Dashboards.DashboardItems.Find("cust1").Grid;
+            Assert.Equal(new[] { "Region", "Name", "Orders", "Opened" }, Grid.Select(Column => Column.Label));
+            Assert.Equal(new[] { "string", "string", "number", "datetime" }, Grid.Select(Column => Column.FieldType));
+            Assert.Equal("Select region, name, orders, opened From customers", Dashboards.GetDashboardItemSqlSelect("cust1"));
+            Assert.Equal(4, Dashboards.DataSources.Find("cust1").Fields.Count);
+        }
+
+        [Fact]
+        public void TestSQL_ReportsTheProblem()
+        {
+            DashboardsInterface Dashboards = OpenDb(NewFolder());
+            Assert.Equal("", Dashboards.TestSQL("Select name From customers Where region = 'North'"));
+            Assert.Equal("Only SQL Select statements are allowed", Dashboards.TestSQL("delete from customers"));
+            Assert.StartsWith("Invalid column name 'nosuch'.", Dashboards.TestSQL("Select nosuch From customers"));
+
+            // FoxPro mode: the data folder names the database.
+            Dashboards = new DashboardsInterface(NewFolder(), Path.Combine(Path.GetTempPath(), "company"), "");
+            Assert.Equal("", Dashboards.TestSQL("Select name From customers"));
+        }
+
+        [Fact]
+        public void ColumnDetails_ComeFromTheDatabase()
+        {
+            DashboardsInterface Dashboards = OpenDb(NewFolder());
+            Assert.Equal("CND", Dashboards.GetSqlTypes("Select name, orders, opened From customers"));
+            Dashboards.DataSources.Find("6001").ADO.SqlSelect = "Select account, name, orders From customers";
+            Assert.Equal("\u0001Account\u0001Name\u0001Orders", Dashboards.GetDashboardItemFields("6001", false));
+            Assert.Equal("\u0001Account\u0001Name", Dashboards.GetDashboardItemFields("6001", true));
+            Assert.Equal("\u0001North\u0001South", Dashboards.GetDashboardItemChoices("6002", "region"));
+        }
+
+        [Fact]
+        public void UserFilters_ReadersSeeTheFilteredItem()
+        {
+            DashboardsInterface Dashboards = OpenDb(NewFolder());
+            Dashboards.DataSources.Find("6001").ADO.SqlSelect = "Select account, name, orders From customers";
+            Dashboards.UpdateDashboardItemUserFilters("6001", "Name");
+
+            Assert.Equal("Name", Dashboards.GetDashboardItemUserFiltersField("6001"));
+            Assert.Equal("\u0001Account\u0001Name", Dashboards.GetDashboardItemUserFiltersFields("6001"));
+            Assert.Equal("\u0001Alpha\u0001Beta\u0001Gamma", Dashboards.GetDashboardItemUserFiltersFieldChoices("6001", "name"));
         }
 
         [Fact]
