@@ -30,8 +30,9 @@ namespace SqlServerStandIn
         internal TSql(SqliteConnection db, string name)
         {
             Db = db;
+            // SQL Server's *_CI_* collations ignore case beyond ASCII too; SQLite's NOCASE is replaced to do the same.
+            db.CreateCollation("NOCASE", (a, b) => string.Compare(a, b, CultureInfo.InvariantCulture, CompareOptions.IgnoreCase));
             db.CreateFunction("getdate", () => TdsValue.Stamp(DateTime.Now));
-            db.CreateFunction("isnull", (object value, object other) => value is null || value is DBNull ? other : value, true);
             db.CreateFunction("len", (string value) => value?.TrimEnd(' ').Length, true);
             db.CreateFunction("object_id", (string value) => value == null ? null : ObjectName(value), true);
             if (!name.Equals("master", StringComparison.OrdinalIgnoreCase))
@@ -348,7 +349,7 @@ namespace SqlServerStandIn
             return tokens;
         }
 
-        private static readonly string[] Starts = { "SELECT", "INSERT", "UPDATE", "DELETE", "CREATE", "ALTER", "DROP", "IF", "EXEC", "EXECUTE", "SET", "PRINT", "USE", "BEGIN", "END", "ELSE" };
+        private static readonly string[] Starts = { "SELECT", "INSERT", "UPDATE", "DELETE", "CREATE", "ALTER", "DROP", "IF", "EXEC", "EXECUTE", "SET", "PRINT", "USE" };
 
         /// <summary>Cuts a batch into statements: at ';' and where a statement keyword starts a new one (T-SQL needs no ';').</summary>
         internal static List<List<Tok>> Split(List<Tok> tokens)
@@ -420,6 +421,14 @@ namespace SqlServerStandIn
         internal static string Translate(List<Tok> input)
         {
             var t = new List<Tok>(input);
+            if (t.Count > 2 && (t[0].Is("CREATE") && t[1].Is("TABLE") || t[0].Is("ALTER") && t.Any(x => x.Is("ADD"))))
+                for (int i = 1; i < t.Count; i++)
+                {
+                    // Text columns without a COLLATE take the database's, which is case-insensitive.
+                    if (!new[] { "NVARCHAR", "VARCHAR", "NCHAR", "CHAR", "NTEXT", "TEXT", "SYSNAME" }.Contains(t[i].Upper) || t[i].Kind != 'w' || t[i - 1].Is("AS") || t[i - 1].Kind == 'p') continue;
+                    int end = IsP(t, i + 1, "(") ? Close(t, i + 1) + 1 : i + 1;
+                    if (end >= t.Count || !t[end].Is("COLLATE")) t.Insert(end, new Tok('w', "COLLATE NOCASE"));
+                }
             for (int i = 0; i < t.Count; i++)
             {
                 Tok x = t[i];
@@ -431,6 +440,7 @@ namespace SqlServerStandIn
                 if (x.Kind == 'w' && (u == "ON" || u == "TEXTIMAGE_ON") && i + 1 < t.Count && t[i + 1].Upper == "PRIMARY" && !(i + 2 < t.Count && t[i + 2].Is("KEY"))) { t.RemoveRange(i--, 2); continue; }
                 if (x.Kind == 'w' && u == "WITH" && i + 1 < t.Count && (t[i + 1].Is("NOCHECK") || t[i + 1].Is("CHECK"))) { t.RemoveRange(i--, 2); continue; }
                 if (x.Kind == 'w' && u == "WITH" && IsP(t, i + 1, "(") && t.Count > 1 && (t[1].Is("TABLE") || t.Any(y => y.Is("INDEX")))) { t.RemoveRange(i, Close(t, i + 1) - i + 1); i--; continue; }
+                if (x.Kind == 'w' && u == "ISNULL" && IsP(t, i + 1, "(")) { t[i] = new Tok('w', "ifnull"); continue; }
                 if (IsP(t, i, "(") && i + 2 < t.Count && t[i + 1].Is("MAX") && IsP(t, i + 2, ")")) { t.RemoveRange(i--, 3); continue; }
                 if (x.Kind == 'w' && u == "COLLATE" && i + 1 < t.Count)
                 {
@@ -516,6 +526,7 @@ namespace SqlServerStandIn
         internal static Column For(string declared, List<object> values)
         {
             string d = (declared ?? "").ToLowerInvariant();
+            if (d == "blob") d = ""; // what SQLite names a column without a declared type whose first value is NULL
             char kind = d.Contains("bigint") ? 'b' : d.Contains("int") ? 'i' : d == "bit" ? 't'
                 : d.Contains("real") || d.Contains("floa") || d.Contains("doub") || d.Contains("dec") || d.Contains("num") || d.Contains("money") ? 'f'
                 : d.Contains("date") || d.Contains("time") ? 'd'
