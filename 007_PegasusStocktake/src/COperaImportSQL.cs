@@ -24,6 +24,7 @@ namespace Pegasus.Stocktake
 
         private readonly List<string> errors = new List<string>();
         private readonly List<UpdateItem> updates = new List<UpdateItem>();
+        private readonly HashSet<string> refused = new HashSet<string>();
         private OleDbConnection connection;
         private string warehouse = string.Empty;
         private DateTime when;
@@ -34,6 +35,7 @@ namespace Pegasus.Stocktake
         {
             errors.Clear();
             updates.Clear();
+            refused.Clear();
             return true;
         }
 
@@ -94,13 +96,11 @@ namespace Pegasus.Stocktake
                 object takeID = Scalar(null, "Select cs_takeid from cstwh where cs_ref=? and cs_whar=?" + state, stockRef, warehouse);
                 if (takeID == null || takeID == DBNull.Value)
                 {
-                    AddError("62500171", "E", item, "0", "Item no longer exists in warehouse");
-                    return true;
+                    return Refuse(stockRef, "62500171", item, "0", "Item no longer exists in warehouse");
                 }
                 if (Convert.ToInt32(takeID) != stocktakeID)
                 {
-                    AddError("62500172", "E", item, "0", "Item no longer on stocktake");
-                    return true;
+                    return Refuse(stockRef, "62500172", item, "0", "Item no longer on stocktake");
                 }
 
                 CSummary summary = SSummaries.GetSummaries().Find(x => x.StockRef == stockRef && x.Warehouse.Trim() == warehouse);
@@ -129,8 +129,7 @@ namespace Pegasus.Stocktake
                     // less the movements since, which SOperaImporter turns back into the count
                     // plus the movements.
                     DateTime start = SHeaders.GetHeader(stocktakeID)?.Started ?? when;
-                    AddError("62500173", "W", item, start.ToString("dd/MM/yyyy", CultureInfo.InvariantCulture), (quantity - (now.Value - started.Value)).ToString());
-                    return true;
+                    return Refuse(stockRef, "62500173", item, start.ToString("dd/MM/yyyy", CultureInfo.InvariantCulture), (quantity - (now.Value - started.Value)).ToString());
                 }
 
                 updates.Add(new UpdateItem { Item = stockRef, Traceable = code, Split = splitNumber, Quantity = quantity });
@@ -145,7 +144,8 @@ namespace Pegasus.Stocktake
         /// <summary>
         /// Writes every queued item in one transaction: the batch or serial rows, then the
         /// stock/warehouse row's quantity (the sum of its counts) and count date, clearing its
-        /// stocktake id. A failure leaves every item for a later attempt.
+        /// stocktake id. An item with a refused count is left whole, marked, for a forced attempt;
+        /// a failure leaves every item for a later attempt.
         /// </summary>
         public bool SendUpdates()
         {
@@ -155,7 +155,7 @@ namespace Pegasus.Stocktake
                 connection.Open();
                 using (OleDbTransaction transaction = connection.BeginTransaction())
                 {
-                    foreach (IGrouping<string, UpdateItem> item in updates.GroupBy(x => x.Item))
+                    foreach (IGrouping<string, UpdateItem> item in updates.Where(x => !refused.Contains(x.Item)).GroupBy(x => x.Item))
                     {
                         foreach (UpdateItem traceable in item.Where(x => x.Traceable != string.Empty))
                         {
@@ -246,6 +246,13 @@ namespace Pegasus.Stocktake
                 connection.Close();
             }
 
+            return true;
+        }
+
+        private bool Refuse(string stockRef, string number, string item, string recNo, string message)
+        {
+            refused.Add(stockRef);
+            AddError(number, number == "62500173" ? "W" : "E", item, recNo, message);
             return true;
         }
 
