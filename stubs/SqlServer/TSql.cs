@@ -112,7 +112,7 @@ namespace SqlServerStandIn
                     if (i < statements.Count) Run(statements, ref i, run && !condition);
                 }
             }
-            else if (statement[0].Is("BEGIN"))
+            else if (statement.Count == 1 && statement[0].Is("BEGIN"))
             {
                 while (i < statements.Count && !statements[i][0].Is("END")) Run(statements, ref i, run);
                 i++;
