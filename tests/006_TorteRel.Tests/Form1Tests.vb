@@ -1,3 +1,4 @@
+Imports System.Data.SqlClient
 Imports System.IO
 Imports System.Reflection
 Imports System.Windows.Forms
@@ -10,7 +11,7 @@ Imports Xunit
 ''' shared by the tests of this class, which run in turn.
 ''' </summary>
 Public Class Form1Tests
-    Implements IDisposable
+    Implements IDisposable, IClassFixture(Of SqlServerStandIn)
 
     ' Named as Form1 opens it: Mono keeps one key object per name, with or without the last "\".
     Private Const ClientKey As String = "SOFTWARE\GaltaLor Ltd\WinDIP Enterprise\Client\"
@@ -19,6 +20,11 @@ Public Class Form1Tests
     Private ReadOnly Root As String = Path.Combine(Path.GetTempPath(), "TorteRel.Tests." & Guid.NewGuid().ToString("N")) & "/"
     Private ReadOnly Form As New TorteRel.Form1
     Private ReadOnly Checks As ListView
+    Private ReadOnly Sql As SqlServerStandIn
+
+    Private Const EnvironmentTable As String = "CREATE TABLE [environment] ([userid] nvarchar(50), [envvariable] nvarchar(50), [envvalue] nvarchar(255))"
+    Private Const SettingRow As String = "INSERT INTO [environment] ([userid], [envvariable], [envvalue]) VALUES ('', 'Version', '1')"
+    Private Const DepartmentsTable As String = "CREATE TABLE [departments] ([description] nvarchar(50), [connectionstring] nvarchar(255))"
 
     Private Shared Function UseOwnRegistry() As String
         Dim folder = Path.Combine(Path.GetTempPath(), "TorteRel.Tests.registry." & Guid.NewGuid().ToString("N"))
@@ -27,7 +33,8 @@ Public Class Form1Tests
     End Function
 
     ''' <summary>A complete client install whose ini points at a port where nothing listens.</summary>
-    Public Sub New()
+    Public Sub New(ByVal sql As SqlServerStandIn)
+        Me.Sql = sql
         Directory.CreateDirectory(Root)
         File.WriteAllText(Root & "toolkit.dll", "")
         WriteIni("SERVER=127.0.0.1,1;DATABASE=main;UID=sa;PWD=x;")
@@ -54,6 +61,38 @@ Public Class Form1Tests
     ''' <summary>The ini as the server install writes it: the encrypted connection string.</summary>
     Private Sub WriteIni(ByVal connection As String)
         File.WriteAllText(Root & "windip_enterprise.ini", DM_Install.InstallerSecurity.Encrypt(connection))
+    End Sub
+
+    ''' <summary>A new database on the stand-in holding the given tables; returns its connection string.</summary>
+    Private Function Database(ByVal ParamArray statements() As String) As String
+        Dim name = "db" & Guid.NewGuid().ToString("N")
+        Execute(Sql.Address & "DATABASE=master;", "CREATE DATABASE [" & name & "]")
+        For Each statement In statements
+            Execute(Sql.Address & "DATABASE=" & name & ";", statement)
+        Next
+        Return Sql.Address & "DATABASE=" & name & ";"
+    End Function
+
+    Private Sub Execute(ByVal connection As String, ByVal statement As String, ByVal ParamArray values() As Object)
+        Using db As New SqlConnection(connection)
+            db.Open()
+            Using command As New SqlCommand(statement, db)
+                For i = 0 To values.Length - 1
+                    command.Parameters.AddWithValue("@p" & i, values(i))
+                Next
+                command.ExecuteNonQuery()
+            End Using
+        End Using
+    End Sub
+
+    ''' <summary>Points the ini at a new main database that lists the given companies (name, connection string).</summary>
+    Private Sub UseMainDatabase(ByVal withSetting As Boolean, ByVal ParamArray companies() As String)
+        Dim main = Database(EnvironmentTable, DepartmentsTable)
+        If withSetting Then Execute(main, SettingRow)
+        For i = 0 To companies.Length - 1 Step 2
+            Execute(main, "INSERT INTO [departments] ([description], [connectionstring]) VALUES (@p0, @p1)", companies(i), DM_Install.InstallerSecurity.Encrypt(companies(i + 1)))
+        Next
+        WriteIni(main)
     End Sub
 
     ''' <summary>Calls one of Form1's event handlers; returns the text of each dialog it opened.</summary>
@@ -104,6 +143,17 @@ Public Class Form1Tests
     End Sub
 
     <Fact>
+    Public Sub AllChecksPassWithTheirCompanies()
+        UseMainDatabase(True, "Demo Co", Database(EnvironmentTable, SettingRow))
+
+        Assert.Equal("All checks passed.", Start())
+
+        Assert.Equal({"Client installation check passed.", "Server installation check passed.", "CASPOL Security check skipped.", "Main SQL connection check passed.", "SQL companys check passed."},
+                     Enumerable.Range(0, 5).Select(Function(row) Result(row)))
+        Assert.Equal({0, 0, 2, 0, 0}, Checks.Items.Cast(Of ListViewItem).Select(Function(row) row.ImageIndex))
+    End Sub
+
+    <Fact>
     Public Sub FailedRowStopsTheRestAndOpensItsIssue()
         Registry.LocalMachine.DeleteSubKeyTree(ClientKey, False)
 
@@ -149,6 +199,33 @@ Public Class Form1Tests
     End Sub
 
     <Fact>
+    Public Sub EmptyEnvironmentIsAReadFailure()
+        UseMainDatabase(False)
+        Start()
+        Assert.Equal("9: Failed to read rows from the database" & vbCrLf & vbCrLf, ClickRow(3).Single())
+    End Sub
+
+    <Fact>
+    Public Sub NoDepartmentsIsIssue23()
+        UseMainDatabase(True)
+        Start()
+        Assert.Equal("Main SQL connection check passed.", Result(3))
+        Assert.StartsWith("23: There was an issue checking the server installation.", ClickRow(4).Single())
+    End Sub
+
+    <Fact>
+    Public Sub BrokenCompanyIsNamedWhileTheNextIsStillTested()
+        UseMainDatabase(True, "Broken Co", Database(), "Empty Co", Database(EnvironmentTable))
+        Start()
+
+        Dim issue = ClickRow(4).Single()
+        For Each failure In {"read rows from", "insert rows into", "update rows in", "delete rows from"}
+            Assert.Contains("Failed to " & failure & " the database [Broken Co]", issue)
+        Next
+        Assert.EndsWith(vbCrLf & "Failed to read rows from the database [Empty Co]" & vbCrLf & vbCrLf, issue)
+    End Sub
+
+    <Fact>
     Public Sub PassedRowIsNoLongerClickable()
         Registry.LocalMachine.DeleteSubKeyTree(ClientKey, False)
         Start()
@@ -165,6 +242,42 @@ Public Class Form1Tests
         Form.Controls.Find("txtPassKey", True)(0).Text = "guess"
         Assert.Equal("The correct passkey must be entered before any secure data can be revealed", Press("btnReveal_Click").Single())
         Assert.Equal("", Form.Controls.Find("txtConnection", True)(0).Text)
+    End Sub
+
+End Class
+
+''' <summary>stubs/SqlServer in its own process for the tests of a class, started when first asked for.</summary>
+Public Class SqlServerStandIn
+    Implements IDisposable
+
+    Private Server As Process
+    Private mAddress As String
+    Private ReadOnly Data As String = Path.Combine(Path.GetTempPath(), "TorteRel.Tests.sql." & Guid.NewGuid().ToString("N"))
+
+    ''' <summary>"SERVER=127.0.0.1,port;UID=..;PWD=..;" without a database.</summary>
+    Public Function Address() As String
+        If Server Is Nothing Then
+            Dim folder = AppDomain.CurrentDomain.BaseDirectory
+            While Not Directory.Exists(Path.Combine(folder, "stubs/SqlServer/bin"))
+                folder = Path.GetDirectoryName(folder.TrimEnd("/"c))
+            End While
+            Dim dll = Directory.GetFiles(Path.Combine(folder, "stubs/SqlServer/bin"), "SqlServer.dll", SearchOption.AllDirectories).First()
+            Dim start As New ProcessStartInfo("dotnet", """" & dll & """ 0 """ & Data & """ sa:Stand1n")
+            start.UseShellExecute = False
+            start.RedirectStandardOutput = True
+            Server = Process.Start(start)
+            mAddress = "SERVER=" & Server.StandardOutput.ReadLine().Split(" "c).Last() & ";UID=sa;PWD=Stand1n;"
+        End If
+        Return mAddress
+    End Function
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        If Server IsNot Nothing Then
+            Server.Kill()
+            Server.WaitForExit()
+            Server.Dispose()
+            Directory.Delete(Data, True)
+        End If
     End Sub
 
 End Class
