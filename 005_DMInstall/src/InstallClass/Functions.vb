@@ -1633,13 +1633,13 @@ Repeat:
                             FileName = CurrentInstall.ServerPath & DecodeBase64(PRP.Value)
                             ' The live target folder is created now so the later copy into
                             ' ServerPath has somewhere to go.
-                            If My.Computer.FileSystem.DirectoryExists(System.IO.Path.GetDirectoryName(FileName)) = False Then
-                                My.Computer.FileSystem.CreateDirectory(System.IO.Path.GetDirectoryName(FileName))
+                            If My.Computer.FileSystem.DirectoryExists(FileName.Substring(0, FileName.LastIndexOf("\"))) = False Then
+                                My.Computer.FileSystem.CreateDirectory(FileName.Substring(0, FileName.LastIndexOf("\")))
                             End If
 
                             FileName = CurrentInstall.ServerPath & "Service Pack\" & DecodeBase64(PRP.Value)
-                            If My.Computer.FileSystem.DirectoryExists(System.IO.Path.GetDirectoryName(FileName)) = False Then
-                                My.Computer.FileSystem.CreateDirectory(System.IO.Path.GetDirectoryName(FileName))
+                            If My.Computer.FileSystem.DirectoryExists(FileName.Substring(0, FileName.LastIndexOf("\"))) = False Then
+                                My.Computer.FileSystem.CreateDirectory(FileName.Substring(0, FileName.LastIndexOf("\")))
                             End If
                             If CurrentInstall.FileList Is Nothing Then
                                 ReDim CurrentInstall.FileList(0)
