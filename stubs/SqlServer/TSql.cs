@@ -229,11 +229,14 @@ namespace SqlServerStandIn
             int count = reader.FieldCount;
             var names = new string[count];
             var declared = new string[count];
-            for (int c = 0; c < count; c++)
-            {
-                names[c] = reader.GetName(c);
-                try { declared[c] = reader.GetDataTypeName(c); } catch (Exception) { declared[c] = ""; }
-            }
+            // The reader cuts "(p, s)" off declared types; the statement itself keeps them.
+            SQLitePCL.raw.sqlite3_prepare_v2(Db.Handle, sql, out SQLitePCL.sqlite3_stmt statement);
+            using (statement)
+                for (int c = 0; c < count; c++)
+                {
+                    names[c] = reader.GetName(c);
+                    declared[c] = SQLitePCL.raw.sqlite3_column_decltype(statement, c).utf8_to_string();
+                }
             var rows = new List<object[]>();
             while (!FmtOnly && reader.Read())
             {
@@ -520,15 +523,15 @@ namespace SqlServerStandIn
     /// <summary>The TDS type of a result column, chosen from the SQLite declared type and checked against the values.</summary>
     internal sealed class Column
     {
-        private char Kind; // i int, b bigint, t bit, f float, d datetime, s nvarchar, x varbinary
+        private char Kind; // i int, b bigint, t bit, f float, n decimal/numeric, m money, d datetime, s nvarchar, x varbinary
         private bool Max;
+        private int Token = 0x6A, Precision = 18, Scale;
 
         internal static Column For(string declared, List<object> values)
         {
             string d = (declared ?? "").ToLowerInvariant();
-            if (d == "blob") d = ""; // what SQLite names a column without a declared type whose first value is NULL
             char kind = d.Contains("bigint") ? 'b' : d.Contains("int") ? 'i' : d == "bit" ? 't'
-                : d.Contains("real") || d.Contains("floa") || d.Contains("doub") || d.Contains("dec") || d.Contains("num") || d.Contains("money") ? 'f'
+                : d.Contains("real") || d.Contains("floa") || d.Contains("doub") ? 'f' : d.Contains("money") ? 'm' : d.Contains("dec") || d.Contains("num") ? 'n'
                 : d.Contains("date") || d.Contains("time") ? 'd'
                 : d.Contains("bin") || d.Contains("image") || d.Contains("blob") ? 'x' : d.Length > 0 ? 's' : '?';
             if (kind == '?' || !values.All(v => v == null || Fits(kind, v)))
@@ -541,6 +544,14 @@ namespace SqlServerStandIn
                 if (kind == 'b' && present.All(v => Fits('i', v))) kind = 'i';
             }
             var column = new Column { Kind = kind };
+            if (kind == 'n')
+            {
+                // decimal(p, s) / numeric(p, s) as declared; SQL Server's default is (18, 0).
+                var size = System.Text.RegularExpressions.Regex.Match(d, @"\(\s*(\d+)\s*(?:,\s*(\d+)\s*)?\)");
+                if (size.Success) column.Precision = Math.Min(38, int.Parse(size.Groups[1].Value));
+                if (size.Groups[2].Success) column.Scale = Math.Min(column.Precision, int.Parse(size.Groups[2].Value));
+                if (d.Contains("num")) column.Token = 0x6C;
+            }
             column.Max = values.Any(v => v != null && (kind == 's' && Text(v).Length > 4000 || kind == 'x' && ((byte[])v).Length > 8000));
             return column;
         }
@@ -549,7 +560,7 @@ namespace SqlServerStandIn
         {
             'i' => v is long l && l >= int.MinValue && l <= int.MaxValue,
             'b' or 't' => v is long,
-            'f' => v is long || v is double,
+            'f' or 'n' or 'm' => v is long || v is double,
             'd' => v is string s && DateTime.TryParse(s, CultureInfo.InvariantCulture, DateTimeStyles.None, out _),
             'x' => v is byte[],
             _ => true,
@@ -565,6 +576,8 @@ namespace SqlServerStandIn
                 case 'b': o.Byte(0x26); o.Byte(8); break;
                 case 't': o.Byte(0x68); o.Byte(1); break;
                 case 'f': o.Byte(0x6D); o.Byte(8); break;
+                case 'n': o.Byte(Token); o.Byte(17); o.Byte(Precision); o.Byte(Scale); break;
+                case 'm': o.Byte(0x6E); o.Byte(8); break;
                 case 'd': o.Byte(0x6F); o.Byte(8); break;
                 case 'x': o.Byte(0xA5); o.UShort(Max ? 0xFFFF : 8000); break;
                 default: o.Byte(0xE7); o.UShort(Max ? 0xFFFF : 8000); o.Bytes(Tokens.Collation); break;
@@ -595,6 +608,15 @@ namespace SqlServerStandIn
                 case 'b': o.Byte(8); o.Long((long)v); break;
                 case 't': o.Byte(1); o.Byte((long)v != 0 ? 1 : 0); break;
                 case 'f': o.Byte(8); o.Long(BitConverter.DoubleToInt64Bits(Convert.ToDouble(v, CultureInfo.InvariantCulture))); break;
+                case 'n':
+                    decimal units = decimal.Truncate(Math.Round(Convert.ToDecimal(v, CultureInfo.InvariantCulture), Scale, MidpointRounding.AwayFromZero) * (decimal)Math.Pow(10, Scale));
+                    int[] bits = decimal.GetBits(units);
+                    o.Byte(17); o.Byte(units < 0 ? 0 : 1); o.Int(bits[0]); o.Int(bits[1]); o.Int(bits[2]); o.Int(0);
+                    break;
+                case 'm':
+                    long money = (long)Math.Round(Convert.ToDecimal(v, CultureInfo.InvariantCulture) * 10000);
+                    o.Byte(8); o.Int((int)(money >> 32)); o.Int((int)money);
+                    break;
                 case 'd':
                     DateTime when = DateTime.Parse((string)v, CultureInfo.InvariantCulture, DateTimeStyles.None);
                     int days = (when.Date - new DateTime(1900, 1, 1)).Days;
