@@ -208,7 +208,10 @@ namespace SqlServerStandIn
                 }
             }
             catch (IOException) { }
-            catch (SocketException) { }
+            catch (Exception e)
+            {
+                Console.Error.WriteLine("SqlServer: connection dropped: " + e);
+            }
             finally
             {
                 Db?.Dispose();
@@ -385,18 +388,22 @@ namespace SqlServerStandIn
             at += 2;
 
             var values = new List<(string Name, object Value)>();
-            while (at < data.Length && data[at] != 0x80 && data[at] != 0xFF)
+            try
             {
-                int length = data[at++];
-                string name = Encoding.Unicode.GetString(data, at, 2 * length);
-                at += 2 * length + 1;
-                values.Add((name, TdsValue.Read(data, ref at)));
+                while (at < data.Length && data[at] != 0x80 && data[at] != 0xFF)
+                {
+                    int length = data[at++];
+                    string name = Encoding.Unicode.GetString(data, at, 2 * length);
+                    at += 2 * length + 1;
+                    values.Add((name, TdsValue.Read(data, ref at)));
+                }
+                if (!procedure.Equals("sp_executesql", StringComparison.OrdinalIgnoreCase) || values.Count == 0 || !(values[0].Value is string))
+                    throw new SqlError(2812, "Could not find stored procedure '" + procedure + "'.");
             }
-
-            if (!procedure.Equals("sp_executesql", StringComparison.OrdinalIgnoreCase) || values.Count == 0 || !(values[0].Value is string))
+            catch (SqlError error)
             {
                 var tokens = new Tokens();
-                tokens.Error(new SqlError(2812, "Could not find stored procedure '" + procedure + "'."));
+                tokens.Error(error);
                 tokens.Done(0xFE, 2, 0, 0);
                 Send(tokens);
                 return;
