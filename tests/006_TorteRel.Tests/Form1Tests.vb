@@ -107,6 +107,7 @@ Public Class Form1Tests
                         If issue IsNot Nothing Then
                             seen.Add(issue.IssueNo & ": " & issue.Issue)
                         Else
+                            ' A message box: Mono's form keeps its text in this field.
                             seen.Add(CStr(dialog.GetType().GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(dialog)))
                         End If
                         dialog.Close()
