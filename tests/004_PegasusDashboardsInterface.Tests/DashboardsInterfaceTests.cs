@@ -42,7 +42,7 @@ namespace Pegasus.DashboardsInterface.Tests
                 string Root = AppDomain.CurrentDomain.BaseDirectory;
                 while (!Directory.Exists(Path.Combine(Root, "stubs", "SqlServer", "bin")))
                     Root = Path.GetDirectoryName(Root.TrimEnd('/'));
-                string Dll = Directory.GetFiles(Path.Combine(Root, "stubs", "SqlServer", "bin"), "SqlServer.dll", SearchOption.AllDirectories)[0];
+                string Dll = Directory.GetFiles(Path.Combine(Root, "stubs", "SqlServer", "bin"), "SqlServer.dll", SearchOption.AllDirectories).OrderByDescending(File.GetLastWriteTimeUtc).First();
                 string Data = Path.Combine(Path.GetTempPath(), "dashdb" + Guid.NewGuid().ToString("N"));
                 Process Process = Process.Start(new ProcessStartInfo("dotnet", string.Format("\"{0}\" 0 \"{1}\" dash:Dash1word", Dll, Data)) { UseShellExecute = false, RedirectStandardOutput = true });
                 EventHandler Stop = (Sender, Args) => { try { Process.Kill(); } catch (Exception) { } };
