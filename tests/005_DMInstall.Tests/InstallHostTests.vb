@@ -120,13 +120,15 @@ Public Class InstallHostTests
                 Assert.Equal({"PDM1", "VERSION"}, Names)
             End Using
         End Using
-        Dim Unc = UncServerPath.TrimEnd("\"c)
+        ' Mono's Process.Start splits the arguments as a shell does, so "\\tmp\" reaches the tools as
+        ' "\tmp\" (and the recorder's echo may then turn "\t" or "\a" into a control character): the UNC root is matched loosely.
+        Dim Folder = Path.GetFileName(Root) & "\Server"
         Assert.Equal("caspol -q -m -rg WinDIP_DM", Calls(0))
-        Assert.Equal("caspol -q -m -ag 1 -url \\tmp\* FullTrust -exclusive on -levelfinal on -n WinDIP_DM -d ""WinDIP Enterprise""", Calls(1))
-        Assert.Equal("net share ""Document Management=" & Unc & """ /unlimited /cache:none", Calls(2))
-        Assert.Equal(6, Calls.Count(Function(c) c Like "regasm *\*.dll* /codebase /nologo /silent"))
-        Assert.Equal(3, Calls.Count(Function(c) c Like "regsvr32 *.OCX* /s"))
-        Assert.Equal("installutil """ & UncServerPath & "WinDIP Services Monitor.exe""", Calls(Calls.Length - 3))
+        Assert.Matches("^caspol -q -m -ag 1 -url [^ ]?mp\* FullTrust -exclusive on -levelfinal on -n WinDIP_DM -d ""WinDIP Enterprise""$", Calls(1))
+        Assert.True(Calls(2) Like "net share ""Document Management=*mp\" & Folder & """ /unlimited /cache:none", Calls(2))
+        Assert.Equal(6, Calls.Count(Function(c) c Like "regasm *" & Folder & "*.dll* /codebase /nologo /silent"))
+        Assert.Equal(3, Calls.Count(Function(c) c.ToUpper Like "REGSVR32 *" & Folder.ToUpper & "*.OCX /S"))
+        Assert.True(Calls(Calls.Length - 3) Like "installutil ""*\" & Folder & "\WinDIP Services Monitor.exe""", Calls(Calls.Length - 3))
         Assert.Equal("Running", ServiceStatus("WinDIP Services Monitor"))
         Assert.Equal("Running", ServiceStatus("WinDIP_OCR_Service"))
         Assert.Equal("Stopped", ServiceStatus("we_services"))

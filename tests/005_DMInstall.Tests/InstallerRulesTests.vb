@@ -119,12 +119,12 @@ Public Class InstallerRulesTests
         File.WriteAllText(ServerPath & "Icons/PDM/b.ico", "icon")
         Dim State As New InstallState With {.ServerPath = ServerPath, .NetworkServerPath = ServerPath, .FileList = {New [Property]("Name_1", "Missing.dll")}}
         ' Cancel on the Retry/Cancel box the failed copy shows.
-        Using Answer = Process.Start("xdotool", "search --sync --onlyvisible --name ""File Copy Issue"" windowfocus %1 key Escape")
-
+        Dim Answer = Process.Start("xdotool", "search --sync --onlyvisible --name ""File Copy Issue"" windowfocus %1 key Escape")
+        Try
             State = Run(Of InstallState)("Update_Old_Files", State)
-
-            Answer.WaitForExit()
-        End Using
+        Finally
+            If Not Answer.WaitForExit(5000) Then Answer.Kill()
+        End Try
         Assert.Equal(InstallState.eResult.Failure, CType(State.Result, InstallState.eResult))
         Assert.StartsWith("File copy error", State.LastError.Message)
         Assert.False(File.Exists(ServerPath & "Icons/b.ico"))
