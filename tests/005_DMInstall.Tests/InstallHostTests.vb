@@ -124,7 +124,7 @@ Public Class InstallHostTests
         ' "\tmp\" (and the recorder's echo may then turn "\t" or "\a" into a control character): the UNC root is matched loosely.
         Dim Folder = Path.GetFileName(Root) & "\Server"
         Assert.Equal("caspol -q -m -rg WinDIP_DM", Calls(0))
-        Assert.Matches("^caspol -q -m -ag 1 -url [^ ]?mp\* FullTrust -exclusive on -levelfinal on -n WinDIP_DM -d ""WinDIP Enterprise""$", Calls(1))
+        Assert.Matches("^caspol -q -m -ag 1 -url [^ ]*mp\* FullTrust -exclusive on -levelfinal on -n WinDIP_DM -d ""WinDIP Enterprise""$", Calls(1))
         Assert.True(Calls(2) Like "net share ""Document Management=*mp\" & Folder & """ /unlimited /cache:none", Calls(2))
         Assert.Equal(6, Calls.Count(Function(c) c Like "regasm *" & Folder & "*.dll* /codebase /nologo /silent"))
         Assert.Equal(3, Calls.Count(Function(c) c.ToUpper Like "REGSVR32 *" & Folder.ToUpper & "*.OCX /S"))
