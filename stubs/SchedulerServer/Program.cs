@@ -144,9 +144,33 @@ namespace SchedulerServer
             // The client never closes its channels, so every one of them holds a session here.
             host.Description.Behaviors.Add(new ServiceThrottlingBehavior { MaxConcurrentSessions = 10000, MaxConcurrentCalls = 100 });
             host.Open();
+            NudgeAcceptLoop(host.ChannelDispatchers[0].Listener);
             Console.WriteLine("Scheduler stand-in " + args[1] + " listening on " + address);
             Thread.Sleep(Timeout.Infinite);
             return 0;
+        }
+
+        /// <summary>
+        /// Mono's net.tcp listener checks its queue of accepted clients and only then adds the wait
+        /// handle its accept loop sleeps on, so a client queued in between is never taken: the loop
+        /// sleeps and that client waits for ever. A thread of our own wakes the loop while a client
+        /// sits queued (the loop checks the queue again when woken).
+        /// </summary>
+        static void NudgeAcceptLoop(object listener)
+        {
+            const System.Reflection.BindingFlags Private = System.Reflection.BindingFlags.NonPublic | System.Reflection.BindingFlags.Instance;
+            listener = listener.GetType().GetField("inner_listener", Private)?.GetValue(listener) ?? listener; // the transaction-flow wrapper
+            var clients = listener.GetType().GetField("accepted_clients", Private)?.GetValue(listener) as System.Collections.ICollection;
+            var handles = listener.GetType().GetField("accept_handles", Private)?.GetValue(listener) as IList<ManualResetEvent>;
+            if (clients == null || handles == null)
+                return;
+            new Thread(() =>
+            {
+                for (; ; Thread.Sleep(50))
+                    if (clients.Count > 0)
+                        foreach (var handle in handles.ToArray())
+                            handle.Set();
+            }) { IsBackground = true }.Start();
         }
     }
 }
