@@ -38,7 +38,11 @@ public sealed class SchedulerFixture : IDisposable
         int port = ((IPEndPoint)listener.LocalEndpoint).Port;
         listener.Stop();
         var exe = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "SchedulerServer.exe");
-        var server = Process.Start(new ProcessStartInfo("mono", $"\"{exe}\" {port} {version} \"{DataFolder}\"") { UseShellExecute = false, RedirectStandardOutput = true });
+        var start = new ProcessStartInfo("mono", $"\"{exe}\" {port} {version} \"{DataFolder}\"") { UseShellExecute = false, RedirectStandardOutput = true };
+        // Mono's net.tcp host holds a pool thread per open session (the client never closes its
+        // channels) and grows its pool slowly on a busy machine: let it start threads at once.
+        start.EnvironmentVariables["MONO_THREADS_PER_CPU"] = "50";
+        var server = Process.Start(start);
         servers.Add(server);
         server.OutputDataReceived += (sender, e) => { lock (log) log.AppendLine(e.Data); };
         server.BeginOutputReadLine();
