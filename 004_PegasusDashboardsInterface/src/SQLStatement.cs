@@ -39,7 +39,7 @@ namespace Pegasus.DashboardsInterface
     
         /// <summary>
         /// For each clause, null keeps the existing text, empty drops it, and any other text
-        /// replaces it; the output always follows Select, From, Where, Group, Order, Having order.
+        /// replaces it; the output always follows Select, From, Where, Group, Having, Order order.
         /// </summary>
         private string Amend(string Select, string From, string Where, string Group, string Order, string Having)
         {
@@ -48,8 +48,8 @@ namespace Pegasus.DashboardsInterface
                 AmendClause(Clause.From, From) +
                 AmendClause(Clause.Where, Where) +
                 AmendClause(Clause.Group, Group) +
-                AmendClause(Clause.Order, Order) +
-                AmendClause(Clause.Having, Having);
+                AmendClause(Clause.Having, Having) +
+                AmendClause(Clause.Order, Order);
         }
 
         private string AmendClause(Clause Clause, string Amendment)

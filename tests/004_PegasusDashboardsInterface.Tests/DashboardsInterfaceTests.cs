@@ -299,6 +299,19 @@ namespace Pegasus.DashboardsInterface.Tests
         }
 
         [Fact]
+        public void UpdateDashboardItemDataDetails_RebuiltStatementKeepsHavingBeforeOrderBy()
+        {
+            DashboardsInterface Dashboards = OpenDb(NewFolder());
+            Dashboards.AddDashboardItem(D("reg1", "Regions", "", "6002"));
+            Dashboards.UpdateDashboardItemDataDetails("reg1", "Select region, Sum(balance) As total, Count(*) As n From customers Group By region Having Count(*) > 1 Order By region", "", "", "", "#", true, true);
+
+            string Stored = Dashboards.GetDashboardItemSqlSelect("reg1");
+            Assert.EndsWith("Having Count(*) > 1 Order By region", Stored);
+            Assert.Equal("", Dashboards.TestSQL(Stored));
+            Assert.Equal(new[] { "total", "n" }, Dashboards.DashboardItems.Find("reg1").Chart.DataSets.Select(Set => Set.ValueField));
+        }
+
+        [Fact]
         public void TestSQL_ReportsTheProblem()
         {
             DashboardsInterface Dashboards = OpenDb(NewFolder());
@@ -316,6 +329,7 @@ namespace Pegasus.DashboardsInterface.Tests
         {
             DashboardsInterface Dashboards = OpenDb(NewFolder());
             Assert.Equal("CND", Dashboards.GetSqlTypes("Select name, orders, opened From customers"));
+            Assert.Equal("CNN", Dashboards.GetSqlTypes("Select region, Sum(balance) As total, Count(*) As n From customers Group By region"));
             Dashboards.DataSources.Find("6001").ADO.SqlSelect = "Select account, name, orders From customers";
             Assert.Equal("\u0001Account\u0001Name\u0001Orders", Dashboards.GetDashboardItemFields("6001", false));
             Assert.Equal("\u0001Account\u0001Name", Dashboards.GetDashboardItemFields("6001", true));
