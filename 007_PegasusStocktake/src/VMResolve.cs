@@ -7,7 +7,7 @@ namespace Pegasus.Stocktake
     /// <summary>
     /// View model for resolving discrepancies: one line per summary ("S&lt;id&gt;") or per batch or
     /// serial number of a summary ("T&lt;summary&gt;|&lt;traceable&gt;"), as VMSummaries.DoResolve sends them.
-    /// Accept applies the chosen quantities as accepted ("A").
+    /// Accept applies the chosen quantities as accepted ("A"), on the summary and on its detail lines.
     /// </summary>
     public class VMResolve : ViewModelBase
     {
@@ -63,6 +63,30 @@ namespace Pegasus.Stocktake
                     // The summary is accepted once none of its numbers still needs resolution.
                     if (!summary.TraceableNumbers.Exists(x => x.NeedsResolution))
                         summary.Status = "A";
+                }
+                // The lines on each counted sheet are accepted where its count is the chosen
+                // quantity and rejected where it is not; the first accepted sheet is the chosen one.
+                decimal chosen = (decimal)line.Chosen.QtyRaw.Value;
+                CQty[] counts = { line.Counted1, line.Counted2, line.Counted3 };
+                short?[] subs = { summary.SubID1, summary.SubID2, summary.SubID3 };
+                string[] operatives = { summary.Operative1, summary.Operative2, summary.Operative3 };
+                bool chosenFound = false;
+                for (int slot = 0; slot < 3; slot++)
+                {
+                    if (subs[slot] == null || counts[slot].QtyRaw == null)
+                        continue;
+                    bool accepted = (decimal)counts[slot].QtyRaw.Value == chosen;
+                    if (accepted && !chosenFound)
+                    {
+                        summary.ChosenSub = subs[slot];
+                        summary.ChosenOperative = operatives[slot];
+                        chosenFound = true;
+                    }
+                    foreach (CDetail detail in SDetails.GetDetailsOnSummary(summary.ID).FindAll(x => x.SubID == subs[slot] && (line.TraceableID == null || x.TraceablelID == line.TraceableID)))
+                    {
+                        detail.Status = accepted ? "A" : "J";
+                        SDetails.UpdateDetail(detail);
+                    }
                 }
                 if (!changed.Contains(summary))
                     changed.Add(summary);
