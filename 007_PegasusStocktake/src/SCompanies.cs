@@ -173,6 +173,7 @@ namespace Pegasus.Stocktake
             // SetID throws if the company already has a different ID, which happens when an
             // already-saved company is added again.
             company.SetID(id);
+            SQLCompanyInList += ((SQLCompanyInList == string.Empty) ? string.Empty : ",") + id.ToString();
             allCompanies.Add(company);
             return id;
         }

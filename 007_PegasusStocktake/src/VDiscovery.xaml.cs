@@ -1,5 +1,6 @@
 using System;
 using System.Windows;
+using System.Windows.Controls;
 using System.Windows.Input;
 using GalaSoft.MvvmLight.Messaging;
 
@@ -35,6 +36,15 @@ namespace Pegasus.Stocktake
             {
                 SUtilities.Broadcast(this, message.Notification.Substring(5));
             }
+        }
+
+        /// <summary>
+        /// Add (also by Enter or Alt+D) and Accept can run while the quantity box keeps the focus, so
+        /// its text is passed to the view model here; a button's Click comes before its command.
+        /// </summary>
+        private void CommitQuantity(object sender, RoutedEventArgs e)
+        {
+            txtQuantity.GetBindingExpression(TextBox.TextProperty).UpdateSource();
         }
 
         private void ShowHelp(object sender, ExecutedRoutedEventArgs e)

@@ -372,7 +372,7 @@ namespace Pegasus.Stocktake
                 CDetail newDetail = new CDetail();
                 newDetail.TraceableText = item.BatchSerial;
                 newDetail.SummaryID = internalSummaryID;
-                newDetail.SubID = internalSubID;
+                newDetail.SubID = subID;
                 newDetail.Bin = item.Location;
                 newDetail.Counted = item.Quantity.QtyRaw == null ? (decimal?)null : (decimal)item.Quantity.QtyRaw;
                 newDetail.Description = stockItem.Description;

@@ -134,6 +134,7 @@ namespace Pegasus.Stocktake
             InitSortingRules();
             SStockItems.LoadStockItemsForCompany(SHeaders.GetHeader(parentID).CompanyID);
             SWorksheets.LoadWorksheetsForHeader(parentID);
+            SDetails.LoadDetailsForHeader(parentID);
             SSummaries.LoadSummariesForHeader(parentID);
             SummaryList = SSummaries.GetSummaries();
             // Collects each distinct sheet ID used by any of a summary's three sub slots, so the
