@@ -71,10 +71,9 @@ Public Class InstallHostTests
         Start.EnvironmentVariables("WINROOT_LOG") = Root & "/winroot.log"
         Start.EnvironmentVariables("WINROOT_SERVICES") = Root & "/services"
         Using Host = Process.Start(Start)
-            Dim Errors = Host.StandardError.ReadToEndAsync()
-            Output = Host.StandardOutput.ReadToEnd()
+            Dim Errors = Host.StandardError.ReadToEndAsync(), Out = Host.StandardOutput.ReadToEndAsync()
             If Not Host.WaitForExit(120000) Then Host.Kill()
-            Output &= Errors.Result
+            Output = Out.Result & Errors.Result
             Return Host.ExitCode
         End Using
     End Function

@@ -118,8 +118,9 @@ Public Class InstallerRulesTests
         Directory.CreateDirectory(ServerPath & "Icons/PDM")
         File.WriteAllText(ServerPath & "Icons/PDM/b.ico", "icon")
         Dim State As New InstallState With {.ServerPath = ServerPath, .NetworkServerPath = ServerPath, .FileList = {New [Property]("Name_1", "Missing.dll")}}
-        ' Cancel on the Retry/Cancel box the failed copy shows.
-        Dim Answer = Process.Start("xdotool", "search --sync --onlyvisible --name ""File Copy Issue"" windowfocus %1 key Escape")
+        ' Cancel on the Retry/Cancel box the failed copy shows, sent to the box itself: a window of
+        ' another test run on the same display may have the focus.
+        Dim Answer = Process.Start("xdotool", "search --sync --onlyvisible --name ""File Copy Issue"" key --window %1 Escape")
         Try
             State = Run(Of InstallState)("Update_Old_Files", State)
         Finally
