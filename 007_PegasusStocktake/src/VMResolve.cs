@@ -70,6 +70,7 @@ namespace Pegasus.Stocktake
                 CQty[] counts = { line.Counted1, line.Counted2, line.Counted3 };
                 short?[] subs = { summary.SubID1, summary.SubID2, summary.SubID3 };
                 string[] operatives = { summary.Operative1, summary.Operative2, summary.Operative3 };
+                List<CDetail> details = SDetails.GetDetailsOnSummary(summary.ID).FindAll(x => line.TraceableID == null || x.TraceablelID == line.TraceableID);
                 bool chosenFound = false;
                 for (int slot = 0; slot < 3; slot++)
                 {
@@ -82,7 +83,7 @@ namespace Pegasus.Stocktake
                         summary.ChosenOperative = operatives[slot];
                         chosenFound = true;
                     }
-                    foreach (CDetail detail in SDetails.GetDetailsOnSummary(summary.ID).FindAll(x => x.SubID == subs[slot] && (line.TraceableID == null || x.TraceablelID == line.TraceableID)))
+                    foreach (CDetail detail in details.FindAll(x => x.SubID == subs[slot]))
                     {
                         detail.Status = accepted ? "A" : "J";
                         SDetails.UpdateDetail(detail);

@@ -244,8 +244,9 @@ namespace SqlServerStandIn
                 for (int c = 0; c < count; c++) row[c] = reader.IsDBNull(c) ? null : reader.GetValue(c);
                 rows.Add(row);
             }
+            if (rows.Count == 0 && declared.Contains(null)) Computed(sql, declared);
             var kinds = new Column[count];
-            for (int c = 0; c < count; c++) kinds[c] = Column.For(declared[c] ?? (rows.Count == 0 ? Computed(sql, c) : null), rows.Select(r => r[c]).ToList());
+            for (int c = 0; c < count; c++) kinds[c] = Column.For(declared[c], rows.Select(r => r[c]).ToList());
 
             Out.Byte(0x81);
             Out.UShort(count);
@@ -265,11 +266,11 @@ namespace SqlServerStandIn
         }
 
         /// <summary>
-        /// With no rows to go by (a shape read such as WHERE 0=1), the type of a computed column, which SQLite
-        /// declares none for: int for COUNT, else the declared type of the first column its expression names,
-        /// as SUM(balance) is numeric like balance.
+        /// With no rows to go by (a shape read such as WHERE 0=1), fills in the types of the computed columns,
+        /// which SQLite declares none for: int for COUNT, else the declared type of the first column its
+        /// expression names, as SUM(balance) is numeric like balance.
         /// </summary>
-        private string Computed(string sql, int c)
+        private void Computed(string sql, string[] declared)
         {
             List<Tok> t = Tokenize(sql);
             int from = -1, depth = 0, start = t.Count > 1 && t[1].Is("DISTINCT") ? 2 : 1;
@@ -283,22 +284,21 @@ namespace SqlServerStandIn
                 start = i + 1;
                 if (t[i].Is("FROM")) from = i;
             }
-            if (from < 0 || c >= items.Count) return null;
-            List<Tok> item = items[c];
-            if (item.Count > 0 && item[0].Is("COUNT")) return "int";
+            if (from < 0) return;
             string rest = " " + Render(t.GetRange(from, t.Count - from));
-            for (int i = 0; i < item.Count && !item[i].Is("AS"); i++)
+            for (int c = 0; c < declared.Length && c < items.Count; c++)
             {
-                if (item[i].Kind != 'w' && item[i].Kind != 'i' || IsP(item, i + 1, "(") || IsP(item, i + 1, ".")) continue;
-                string column = Render(item.GetRange(IsP(item, i - 1, ".") ? i - 2 : i, IsP(item, i - 1, ".") ? 3 : 1));
-                bool prepared = SQLitePCL.raw.sqlite3_prepare_v2(Db.Handle, "SELECT " + column + rest, out SQLitePCL.sqlite3_stmt statement) == 0;
-                using (statement)
+                List<Tok> item = items[c];
+                if (declared[c] == null && item.Count > 0 && item[0].Is("COUNT")) declared[c] = "int";
+                for (int i = 0; i < item.Count && declared[c] == null && !item[i].Is("AS"); i++)
                 {
-                    string type = prepared ? SQLitePCL.raw.sqlite3_column_decltype(statement, 0).utf8_to_string() : null;
-                    if (type != null) return type;
+                    if (item[i].Kind != 'w' && item[i].Kind != 'i' || IsP(item, i + 1, "(") || IsP(item, i + 1, ".")) continue;
+                    string column = Render(item.GetRange(IsP(item, i - 1, ".") ? i - 2 : i, IsP(item, i - 1, ".") ? 3 : 1));
+                    bool prepared = SQLitePCL.raw.sqlite3_prepare_v2(Db.Handle, "SELECT " + column + rest, out SQLitePCL.sqlite3_stmt statement) == 0;
+                    using (statement)
+                        declared[c] = prepared ? SQLitePCL.raw.sqlite3_column_decltype(statement, 0).utf8_to_string() : null;
                 }
             }
-            return null;
         }
 
         /// <summary>SQLite's errors as the SQL Server errors (number and text) that the clients look for.</summary>
