@@ -38,7 +38,7 @@ Public Class Functions
 
     ''' <summary>
     ''' Starts the program hidden, with the temp folder as working directory, and polls every 100 ms
-    ''' until it exits. Always returns "".
+    ''' until it exits. Always returns ""; a program that cannot be started throws.
     ''' </summary>
     Private Shared Function RunInstaller(ByVal PathToMSIFile As String, ByVal Arguments As String) As String
         Dim realMSI As System.Diagnostics.ProcessStartInfo = New System.Diagnostics.ProcessStartInfo()
@@ -58,12 +58,13 @@ Public Class Functions
                 realMSI.Arguments = ""
                 installProcess = System.Diagnostics.Process.Start(realMSI)
             Catch ex1 As Exception
-
+                Throw
             End Try
         End Try
         While installProcess.HasExited = False
             Threading.Thread.Sleep(100)
         End While
+        installProcess.Close()
         Return ""
     End Function
 
