@@ -299,6 +299,7 @@ Public Class Form1
                         End If
                 End Select
             Next
+            RegKey.Close()
         Catch ex As Exception
             RetVal &= "There was an issue checking the client installation." & vbCrLf & _
                         "Probable causes are, the client is not installed or the user has insuficant privilages to access required registry keys." & vbCrLf
@@ -342,6 +343,7 @@ Public Class Form1
                         End If
                 End Select
             Next
+            RegKey.Close()
         Catch ex As Exception
             RetVal &= "There was an issue checking the server installation." & vbCrLf & _
                         "Probable causes are, the client is not installed or the user has insuficant privilages to access required registry keys." & vbCrLf
@@ -380,6 +382,7 @@ Public Class Form1
                         End If
                 End Select
             Next
+            RegKey.Close()
         Catch ex As Exception
             RetVal &= "There was an issue checking the server installation." & vbCrLf & _
                         "Probable causes are, the client is not installed or the user has insuficant privilages to access required registry keys." & vbCrLf
@@ -419,6 +422,7 @@ Public Class Form1
                         End If
                 End Select
             Next
+            RegKey.Close()
 
             ' If no Install Location value exists, Connection stays empty, all database tests are
             ' skipped and the method returns an empty string.
@@ -514,6 +518,8 @@ Public Class Form1
                         RetVal &= "Failed to delete rows from the database" & vbCrLf & ex.Message & vbCrLf & vbCrLf
                         IssueNo = 12
                     End Try
+
+                    SQLconnection.Close()
                 End If
             End If
         Catch ex As Exception
@@ -556,6 +562,7 @@ Public Class Form1
                         End If
                 End Select
             Next
+            RegKey.Close()
 
             If Connection <> "" Then
                 Dim SQLconnection As SqlConnection
@@ -618,9 +625,8 @@ Public Class Form1
                     SQLconnection.Dispose()
 
                     ' When [departments] returned no rows, or the read failed before the first
-                    ' row, ConnectionsDesc is Nothing. Length then throws, and the outer Catch
-                    ' reports it with IssueNo 23.
-                    For i As Integer = 0 To ConnectionsDesc.Length - 1
+                    ' row, ConnectionsDesc is Nothing and no company is tested.
+                    For i As Integer = 0 To If(ConnectionsDesc Is Nothing, -1, ConnectionsDesc.Length - 1)
                         Try
                             ' A decrypt failure throws inside this Try and is reported as a
                             ' connection failure with IssueNo 18.
@@ -753,6 +759,7 @@ Public Class Form1
                             End If
                     End Select
                 Next
+                RegKey.Close()
 
                 If Connection <> "" Then
                     Me.txtConnection.Text = Connection

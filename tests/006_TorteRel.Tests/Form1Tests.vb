@@ -207,11 +207,10 @@ Public Class Form1Tests
     End Sub
 
     <Fact>
-    Public Sub NoDepartmentsIsIssue23()
+    Public Sub NoDepartmentsHaveNoCompanyToFail()
         UseMainDatabase(True)
-        Start()
-        Assert.Equal("Main SQL connection check passed.", Result(3))
-        Assert.StartsWith("23: There was an issue checking the server installation.", ClickRow(4).Single())
+        Assert.Equal("All checks passed.", Start())
+        Assert.Equal("SQL companys check passed.", Result(4))
     End Sub
 
     <Fact>
