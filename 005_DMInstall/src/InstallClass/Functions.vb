@@ -1002,7 +1002,7 @@ Repeat:
         CurrentInstall.InstalledClean = False
         If Not System.IO.Directory.Exists(CurrentInstall.ServerPath & "Backup") Then System.IO.Directory.CreateDirectory(CurrentInstall.ServerPath & "Backup")
 
-        BuFile = "Backup_" & Now.ToString("yyyyMMdd_hhmm") & ".BAK"
+        BuFile = "Backup_" & Now.ToString("yyyyMMdd_HHmmss") & ".BAK"
         BuFile = CurrentInstall.ServerPath & "Backup\" & BuFile
         CurrentInstall.CurrentBackupFile = BuFile
 
