@@ -35,6 +35,7 @@ Public Class InstallHostTests
         File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "DM_Install.dll"), Product)
         MakeServicePack(Root & "/Source/Release.SP", New Dictionary(Of String, String) From {
             {"Scripts\WinDIP_Enterprise.sql", "CREATE TABLE [dbo].[environment] ( [userid] nvarchar (50) NULL , [envvariable] nvarchar (50) NULL , [envvalue] nvarchar (255) NULL )" & vbCrLf & "GO" & vbCrLf &
+                "CREATE TABLE [dbo].[departments] ( [departmentid] nvarchar (10) NULL , [description] nvarchar (50) NULL , [connectionstring] nvarchar (255) NULL )" & vbCrLf & "GO" & vbCrLf &
                 "INSERT INTO environment (userid, envvariable, envvalue) VALUES ('SYSTEM', 'VERSION', '1.10')" & vbCrLf & "GO" & vbCrLf &
                 "INSERT INTO environment (userid, envvariable, envvalue) VALUES ('SYSTEM', 'SUPPORT_EMAIL_ADDRESS', 'a@b.c')" & vbCrLf & "GO" & vbCrLf},
             {"Scripts\PDM1.sql", "INSERT INTO environment (userid, envvariable, envvalue) VALUES ('SYSTEM', 'PDM1', '1')" & vbCrLf & "GO" & vbCrLf},
@@ -88,7 +89,7 @@ Public Class InstallHostTests
     End Function
 
     <Fact>
-    Public Sub Install_ThroughTheHost_PutsTheServerInPlace_AndAgainIsAnUpgradeThatDoesNothingMore()
+    Public Sub Install_ThroughTheHost_PutsTheServerInPlace_AndAgainIsAnUpgradeThatRunsEveryStep()
         Dim Calls = Install()
 
         Assert.Equal("new toolkit", File.ReadAllText(ServerPath & "TOOLKIT.DLL"))
@@ -132,11 +133,13 @@ Public Class InstallHostTests
         Assert.Equal("Running", ServiceStatus("WinDIP_OCR_Service"))
         Assert.Equal("Stopped", ServiceStatus("we_services"))
 
+        MakeServicePack(Root & "/Source/Release.SP", New Dictionary(Of String, String) From {{"TOOLKIT.DLL", "newer toolkit"}})
         Dim Again = Install()
 
+        Assert.Equal("newer toolkit", File.ReadAllText(ServerPath & "TOOLKIT.DLL"))
         Assert.Equal(Calls, Again.Take(Calls.Length))
-        Assert.Equal(Calls.Take(2), Again.Skip(Calls.Length))
-        Assert.Single(Directory.GetFiles(ServerPath & "Backup"))
+        Assert.Equal(Calls, Again.Skip(Calls.Length))
+        Assert.Equal(2, Directory.GetFiles(ServerPath & "Backup").Length)
     End Sub
 
     <Fact>

@@ -1374,11 +1374,11 @@ Repeat:
         End If
         CurrentInstall = TestConnection(CurrentInstall)
         If CurrentInstall.Result <> InstallState.eResult.Success Then Throw New System.Configuration.Install.InstallException("Failed to connect to SQL server, Please check the connection parameters and try again")
-        ' Only Clean and Fix run the stages. Upgrade, which Check_Registry sets when the last
-        ' install finished, matches no case, so nothing beyond the checks above is done.
+        ' Clean, Fix and Upgrade (which Check_Registry sets when the last install finished) all run
+        ' the stages.
         If CurrentInstall.Result = InstallState.eResult.Success Then
             Select Case CurrentInstall.State
-                Case InstallState.eInstallState.Clean, InstallState.eInstallState.Fix
+                Case InstallState.eInstallState.Clean, InstallState.eInstallState.Fix, InstallState.eInstallState.Upgrade
                     ' Services are stopped before the backup and copy so their files are not held
                     ' open.
                     CurrentInstall.Progress = InstallState.eInstallProgress.None
