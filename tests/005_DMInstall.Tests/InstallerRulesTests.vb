@@ -32,7 +32,7 @@ Public Class InstallerRulesTests
     End Sub
 
     <Fact>
-    Public Sub Archive_SavedThenLoaded_GivesTheDocumentsAndPropertiesBack()
+    Public Sub Archive_SavedThenLoaded_GivesTheDocumentsAndPropertiesBack_ANonArchiveFailsTheLoad()
         Directory.CreateDirectory(ServerPath)
         Dim Bytes = Enumerable.Range(0, 256).Select(Function(b) CByte(b)).ToArray()
         Dim Saved As New DocumentSecurity.InformationLoader With {.Filename = ServerPath & "a.SP"}
@@ -50,6 +50,10 @@ Public Class InstallerRulesTests
         Assert.Equal("zwei €", Text.Encoding.UTF8.GetString(Docs(1).Data))
         Assert.Equal({"Encryption=Simple", "Filename=one.bin", "NAME=SWNvbnNcYS5pY28="}, Docs(0).Properties.Cast(Of DocumentSecurity.DocumentProperty).Select(Function(p) p.Name & "=" & p.Value))
         Assert.Equal("two.bin", Docs(1).Filename)
+        Assert.Equal("", Loaded.DocumentSecurityInformation.FileInformation.Password)
+        File.WriteAllText(ServerPath & "b.SP", "not an archive")
+        Dim NotAnArchive As New DocumentSecurity.InformationLoader With {.Filename = ServerPath & "b.SP"}
+        Assert.ThrowsAny(Of Exception)(Sub() NotAnArchive.Load())
         Directory.Delete(ServerPath, True)
     End Sub
 

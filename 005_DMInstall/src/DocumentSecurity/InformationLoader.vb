@@ -85,6 +85,7 @@ Public Class InformationLoader
         Try
             WEILoad(Password)
         Catch ex As Exception
+            Throw
         End Try
     End Sub
 
@@ -170,7 +171,7 @@ Public Class InformationLoader
         Try
             ECWEILoad(Password)
         Catch EX As Exception
-
+            Throw
         End Try
     End Sub
 
@@ -242,7 +243,7 @@ Public Class InformationLoader
 
     Private Sub ExtractFileData(ByVal FileDataString As String)
         Dim BasicInformationString() As String = FileDataString.Split("|")
-        DSI.FileInformation.Password = BasicInformationString(1)
+        DSI.FileInformation.Password = BasicInformationString(1).Split("=".ToCharArray, 2)(1)
         Dim FlagList() As String = BasicInformationString(2).Split("^")
         Dim PropertiesList() As String = BasicInformationString(3).Split("^")
         Dim i As Integer
