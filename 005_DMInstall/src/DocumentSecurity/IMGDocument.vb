@@ -2,9 +2,10 @@ Namespace DocumentSecurity
 Public Class IMGDocument
     Private Shared LastDOCID As String = ""
     Private Shared sTemp As String = ""
+    Private Shared ReadOnly UIDLock As New Object
     Public Shared Function CreateUID() As String
         Dim DocumentCOM As New IMGDocument
-        SyncLock LastDOCID
+        SyncLock UIDLock
             Do While LastDOCID = sTemp
                 sTemp = S_TO_NS(Environment.MachineName) & "." & Now.ToOADate.ToString & "." & Timer.ToString
 

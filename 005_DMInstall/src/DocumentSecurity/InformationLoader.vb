@@ -67,7 +67,7 @@ Public Class InformationLoader
         Set(ByVal value As String)
             mFilename = ""
             Try
-                If IO.Directory.Exists(IO.Path.GetPathRoot(value)) Then
+                If IO.Directory.Exists(IO.Path.GetPathRoot(IO.Path.GetFullPath(value))) Then
                     mFilename = value
                 Else
                     Throw New InformationLoaderException("Directory Not Found")
@@ -90,10 +90,6 @@ Public Class InformationLoader
     End Sub
 
     Public Function Save() As Integer
-        Dim frsServer As New FileStream(mFilename, FileMode.Create)
-        Dim bsServer As New BufferedStream(frsServer)
-        Dim brServer As New BinaryWriter(bsServer)
-
         Dim sHeader As String = "EC%HEADERLENGTH%"
         sHeader += "Document Warning"
         sHeader += DSI.FileInformation.GetFileData
@@ -109,15 +105,20 @@ Public Class InformationLoader
             hlenght += item.Data.Length
         Next
 
-        brServer.Write(sHeader.ToCharArray)
+        Dim frsServer As New FileStream(mFilename, FileMode.Create)
+        Dim bsServer As New BufferedStream(frsServer)
+        Dim brServer As New BinaryWriter(bsServer)
+        Try
+            brServer.Write(sHeader.ToCharArray)
 
-        For Each item As File In DSI.Documents.Items
-            brServer.Write(item.Data)
-        Next
-
-        brServer.Close()
-        bsServer.Close()
-        frsServer.Close()
+            For Each item As File In DSI.Documents.Items
+                brServer.Write(item.Data)
+            Next
+        Finally
+            brServer.Close()
+            bsServer.Close()
+            frsServer.Close()
+        End Try
 
     End Function
 

@@ -137,7 +137,7 @@ Public Class Functions
                 CurrentInstall.LastError = New Exception("Failed to create system database")
             Else
 
-                Return UpdateSystemDatabase(CurrentInstall)
+                CurrentInstall = UpdateSystemDatabase(CurrentInstall)
 
             End If
             Connection.Close()
@@ -193,8 +193,6 @@ Public Class Functions
                 If CurrentInstall.Result = InstallState.eResult.Success Then
                     CurrentInstall = CreateDemoQueues(CurrentInstall)
                 End If
-
-                Return CurrentInstall
             End If
             Connection.Close()
             Command.Dispose()
@@ -874,6 +872,7 @@ Repeat:
             ' Polls every 100 ms until installutil exits, with no time limit.
             System.Threading.Thread.Sleep(100)
         Loop
+        ServiceUtility.Close()
 
         Return CurrentInstall
     End Function
@@ -900,6 +899,7 @@ Repeat:
         Do While ServiceUtility.HasExited = False
             System.Threading.Thread.Sleep(100)
         Loop
+        ServiceUtility.Close()
 
         Return CurrentInstall
     End Function
@@ -1223,6 +1223,7 @@ Repeat:
             Do While InstallerProcess.HasExited = False
                 System.Threading.Thread.Sleep(100)
             Loop
+            InstallerProcess.Close()
         Catch ex As Exception
         End Try
 

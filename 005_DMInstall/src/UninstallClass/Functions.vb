@@ -35,6 +35,7 @@ Public Class Functions
         While pUninstaller.HasExited = False
             Threading.Thread.Sleep(100)
         End While
+        pUninstaller.Close()
 
         Return CurrentInstall
     End Function
@@ -145,6 +146,7 @@ Public Class Functions
         While pInstaller.HasExited = False
             Threading.Thread.Sleep(100)
         End While
+        pInstaller.Close()
 
         RunInstaller = ""
     End Function
