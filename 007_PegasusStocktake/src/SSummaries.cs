@@ -240,10 +240,12 @@ namespace Pegasus.Stocktake
                     SDetails.DeleteDetail(detail);
                 }
 
-                // The worksheet is found by sub with Find, which returns null if none matches.
-                // Recalc would then throw. A worksheet left in status "L" after recalculation is
-                // deleted.
+                // The worksheet is found by sub with Find, which returns null if the detail is on
+                // no worksheet; there is then nothing to recalculate. A worksheet left in status
+                // "L" after recalculation is deleted.
                 CWorksheet worksheet = SWorksheets.GetWorksheets().Find(x => x.Sub == detail.SubID);
+                if (worksheet == null)
+                    continue;
                 worksheet.Recalc();
                 if (worksheet.Status == "L")
                 {
@@ -476,7 +478,8 @@ namespace Pegasus.Stocktake
                                 // A nominal period error ends the whole write-back at once and
                                 // returns 0. Warehouses not yet processed, the worksheet
                                 // recalculation, the header update and the conflict handling are
-                                // all skipped, and the importer is not released on this path.
+                                // all skipped; the importer opened for this warehouse is released.
+                                SOperaImporter.ReleaseImporter();
                                 return 0;
                             }
 
