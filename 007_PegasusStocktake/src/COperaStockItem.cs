@@ -41,9 +41,9 @@ namespace Pegasus.Stocktake
                 else if (Due) result = string.Format("Due since {0:d}", LastDate.Value.AddDays(Interval).Date);
                 else result = string.Format("Not due until {0:d}", LastDate.Value.AddDays(Interval).Date);
 
-                // A "****" prefix marks a missing profile. It replaces the due text and shows only
-                // the character at index 4.
-                if (this.ProfileCode.StartsWith("****")) result = string.Format("Stocktake profile '{0}' missing in Opera 3", this.ProfileCode[4]);
+                // A "****" prefix marks a missing profile. It replaces the due text and shows the
+                // profile code that follows the prefix.
+                if (this.ProfileCode.StartsWith("****")) result = string.Format("Stocktake profile '{0}' missing in Opera 3", this.ProfileCode.Substring(4));
 
                 return result;
             }

@@ -165,11 +165,12 @@ namespace Pegasus.Stocktake
 
         /// <summary>
         /// Tolerance is a percentage, e.g. expected 100 with tolerance 5 accepts 95 to 105
-        /// inclusive.
+        /// inclusive, and expected -100 accepts -105 to -95.
         /// </summary>
         public static bool InRange(double qtyExpected, double qtyCounted, double tolerance)
         {
-            return qtyCounted >= qtyExpected * (1 - tolerance / 100) && qtyCounted <= qtyExpected * (1 + tolerance / 100);
+            double lower = qtyExpected * (1 - tolerance / 100), upper = qtyExpected * (1 + tolerance / 100);
+            return qtyCounted >= Math.Min(lower, upper) && qtyCounted <= Math.Max(lower, upper);
         }
     }
 }

@@ -50,8 +50,8 @@ namespace Pegasus.Stocktake
                 case "":
                     return GetBrushFromPreferences ( "Ready", Brushes.Black );
                 default:
-                    // Any code not listed gets the window background brush, not black.
-                    return SystemColors.WindowBrush;
+                    // Any code not listed gets the window text brush.
+                    return SystemColors.WindowTextBrush;
             }
         }
         private Brush GetBrushFromPreferences ( string name, Brush useIfNotFound )

@@ -205,15 +205,17 @@ namespace Pegasus.Stocktake
 
         internal static int DeleteCompany(int companyID)
         {
-            // The company is removed from the cache before the DELETE runs, so a failed delete
-            // still drops it from memory.
-            allCompanies.RemoveAll(delegate(CCompany x) { return x.ID == companyID; });
+            // The company is removed from the cache only once the DELETE has removed its row, so
+            // a failed delete leaves the cache matching the database.
             StringBuilder strSQL = new StringBuilder(string.Empty);
 
             strSQL.Append("DELETE FROM Company ");
             strSQL.Append("WHERE co_id=" + SUtilities.ToSQL(companyID));
 
-            return SStocktakeDatabase.RunCommandWithCount(strSQL.ToString());
+            int rowsAffected = SStocktakeDatabase.RunCommandWithCount(strSQL.ToString());
+            if (rowsAffected > 0)
+                allCompanies.RemoveAll(delegate(CCompany x) { return x.ID == companyID; });
+            return rowsAffected;
         }
 
         /// <summary>

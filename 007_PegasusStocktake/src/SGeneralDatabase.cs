@@ -104,10 +104,16 @@ namespace Pegasus.Stocktake
             //Create the Command and execute it.
             OleDbCommand cmd = new OleDbCommand(selectStatement, connection);
             // A null scalar result becomes an empty string. A non-string result fails at the cast.
-            string result = (string)cmd.ExecuteScalar();
-
-            //Close the connection.
-            CloseConnection();
+            string result;
+            try
+            {
+                result = (string)cmd.ExecuteScalar();
+            }
+            finally
+            {
+                //Close the connection.
+                CloseConnection();
+            }
 
             //Return the result
             return result ?? string.Empty;
@@ -127,10 +133,15 @@ namespace Pegasus.Stocktake
             //Clear the dataset
             DataSet dataset = new DataSet();
             //Bind the Dataset of this datasdapter
-            dataAdapter.Fill(dataset);
-
-            //Close the connection.
-            CloseConnection();
+            try
+            {
+                dataAdapter.Fill(dataset);
+            }
+            finally
+            {
+                //Close the connection.
+                CloseConnection();
+            }
 
             //Return the result
             return dataset;

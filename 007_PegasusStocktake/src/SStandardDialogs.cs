@@ -96,12 +96,13 @@ namespace Pegasus.Stocktake
         /// </summary>
         static internal string NewFileDialog(string suggestedFile)
         {
-            SaveFileDialog dlg = new SaveFileDialog();
-
-            dlg.FileName = suggestedFile;
-            dlg.Filter = "Text Files (*.txt)|*.txt|All Files|*.*";
-            if (dlg.ShowDialog() == DialogResult.OK) return dlg.FileName;
-            else return string.Empty;
+            using (SaveFileDialog dlg = new SaveFileDialog())
+            {
+                dlg.FileName = suggestedFile;
+                dlg.Filter = "Text Files (*.txt)|*.txt|All Files|*.*";
+                if (dlg.ShowDialog() == DialogResult.OK) return dlg.FileName;
+                else return string.Empty;
+            }
         }
     }
 }

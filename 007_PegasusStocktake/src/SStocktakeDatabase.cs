@@ -120,8 +120,11 @@ namespace Pegasus.Stocktake {
             AddToAuditLog("SDGS", "GetDataSet", selectStatement);
             OleDbDataAdapter sqlAdapter = new OleDbDataAdapter(selectStatement, connection);
             DataSet returnValue = new DataSet();
-            sqlAdapter.Fill(returnValue);
-            CloseConnection();
+            try {
+                sqlAdapter.Fill(returnValue);
+            } finally {
+                CloseConnection();
+            }
             return returnValue;
         }
 

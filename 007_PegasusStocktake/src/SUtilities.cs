@@ -216,10 +216,12 @@ namespace Pegasus.Stocktake {
             } else {
                 writer = new FileInfo(Path.Combine(GetStocktakeRegistrySetting("DataPath"), fileName)).CreateText();
             }
-            writer.WriteLine(contents);
-            // If WriteLine throws, the writer is never closed and the file handle stays open until
-            // it is finalised.
-            writer.Close();
+            // The writer is closed even if WriteLine throws, so the file handle is not left open.
+            try {
+                writer.WriteLine(contents);
+            } finally {
+                writer.Close();
+            }
         }
 
         /// <summary>

@@ -483,7 +483,7 @@ namespace Pegasus.Stocktake
                         + (traceableType == "N" ? 0 : SPrintUtils.ElementHeight("WSA")) > maxElementHeight)
                     {
                         // New Page 
-                        thePageHeader = string.Format("{0}|{1}|{2}|{3}|{4:0000}|{5}", SHeaders.GetHeader(SGlobals.ActiveHeader).Description, SHeaders.GetHeader(SGlobals.ActiveHeader).CompanyName, DateTime.Now.ToString("G"), sheet.Operative, sheet.Sub, elementPage);
+                        thePageHeader = string.Format("{0}|{1}|{2}|{3}|{4:0000}|{5}", SHeaders.GetHeader(SGlobals.ActiveHeader).Description, SHeaders.GetHeader(SGlobals.ActiveHeader).CompanyName, DateTime.Now.ToString("G"), sheet.Operative, sheet.Sub, elementPage + 1);
                         SPrintUtils.AddElement("WPF", string.Format("{0}", elementPage));
                         elementPage++;
 

@@ -161,9 +161,9 @@ namespace Pegasus.Stocktake
             get { return backingStocktake; }
             set
             {
-                // A null selection becomes an empty string, which is not "-1", so RepopulateGrid
-                // would then try to parse it as a stocktake ID.
-                backingStocktake = (value ?? string.Empty).ToString();
+                // A null selection becomes "-1", all stocktakes, so RepopulateGrid never parses it
+                // as a stocktake ID.
+                backingStocktake = (value ?? "-1").ToString();
                 RepopulateGrid();
             }
         }
@@ -173,8 +173,8 @@ namespace Pegasus.Stocktake
             get { return backingEventTypes; }
             set
             {
-                // Unlike SelectedStocktake, a null value here throws.
-                backingEventTypes = value.ToString();
+                // As with SelectedStocktake, a null selection means all, here "A".
+                backingEventTypes = (value ?? "A").ToString();
                 RepopulateGrid();
             }
         }

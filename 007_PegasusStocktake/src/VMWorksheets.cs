@@ -183,7 +183,7 @@ namespace Pegasus.Stocktake
             // reference even if GetWorksheets returns the same list instance.
             WorksheetList = new List<CWorksheet>();
             RaisePropertyChanged("WorksheetList");
-            WorksheetList = SWorksheets.GetWorksheets();
+            WorksheetList = SWorksheets.GetWorksheets().FindAll(x => x.IsOutstanding(backingSelectedMode == 1));
             RaisePropertyChanged("WorksheetList");
             // Going through the setter clears thisSheet and refreshes every Can* flag, not just
             // the field.
@@ -205,7 +205,7 @@ namespace Pegasus.Stocktake
             SUtilities.Broadcast(this, string.Format("This¬ShowWindowModal¬SheetCreateWorksheet¬{0}", backingSelectedID));
             WorksheetList = new List<CWorksheet>();
             RaisePropertyChanged("WorksheetList");
-            WorksheetList = SWorksheets.GetWorksheets();
+            WorksheetList = SWorksheets.GetWorksheets().FindAll(x => x.IsOutstanding(backingSelectedMode == 1));
             RaisePropertyChanged("WorksheetList");
         }
 
@@ -218,7 +218,7 @@ namespace Pegasus.Stocktake
                 SWorksheets.DeleteWorksheet(ws);
                 WorksheetList = new List<CWorksheet>();
                 RaisePropertyChanged("WorksheetList");
-                WorksheetList = SWorksheets.GetWorksheets();
+                WorksheetList = SWorksheets.GetWorksheets().FindAll(x => x.IsOutstanding(backingSelectedMode == 1));
                 RaisePropertyChanged("WorksheetList");
                 // Resetting the selection reloads WorksheetItems for -1, so the view stops showing
                 // the deleted sheet's details.

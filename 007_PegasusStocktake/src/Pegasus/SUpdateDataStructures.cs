@@ -143,8 +143,8 @@ namespace Pegasus
 
           if (stream != null)
           {
-            var reader = new StreamReader(stream);
-            sqlCommand = reader.ReadToEnd();
+            using (var reader = new StreamReader(stream))
+              sqlCommand = reader.ReadToEnd();
           }
         }
         catch
