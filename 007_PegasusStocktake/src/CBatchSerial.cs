@@ -117,9 +117,9 @@ namespace Pegasus.Stocktake
                     Chosen = null;
                     return;
                 }
-                // Once StatusDisagree has passed, all counted, unaccepted details agree, so the
-                // first detail's count is taken.
-                Chosen = detailsForTraceable[0].Counted;
+                // Once StatusDisagree has passed, all counted details other than "A" and "J" agree,
+                // so the first of those gives the count.
+                Chosen = detailsForTraceable.FirstOrDefault(x => x.Counted != null && x.Status != "A" && x.Status != "J")?.Counted;
             }
         }
 

@@ -117,9 +117,10 @@ namespace Pegasus.Stocktake
                 else
                 {
                     double quantity = 0;
-                    // A lone "." is accepted as zero.
+                    // A lone "." is accepted as zero. The product is rounded to whole smallest units,
+                    // so 1.15 with 2 DPs gives 115, not 114.99999999999999.
                     if (double.TryParse(formattedQuantity, out quantity) || formattedQuantity == ".")
-                        result = quantity * Math.Pow(10, decimalPlaces);
+                        result = Math.Round(quantity * Math.Pow(10, decimalPlaces));
                 }
             }
 

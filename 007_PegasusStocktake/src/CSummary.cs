@@ -522,6 +522,15 @@ namespace Pegasus.Stocktake
                     isNotSerialItem = !TraceableNumbers.Exists(delegate (CBatchSerial x) { return x.Status == "D"; });
                 }
 
+                // Update Counted1 from sheet row Counted
+                this.Counted1 = SubID1 != null ? SDetails.GetDetailsOnWorksheet(SubID1.Value).FindAll(x => !x.Dropped && x.SummaryID == this.ID).Sum(x => x.Counted) : (decimal?)null;
+
+                // Update Counted2 from sheet row Counted
+                this.Counted2 = SubID2 != null ? SDetails.GetDetailsOnWorksheet(SubID2.Value).FindAll(x => !x.Dropped && x.SummaryID == this.ID).Sum(x => x.Counted) : (decimal?)null;
+
+                // Update Counted3 from sheet row Counted
+                this.Counted3 = SubID3 != null ? SDetails.GetDetailsOnWorksheet(SubID3.Value).FindAll(x => !x.Dropped && x.SummaryID == this.ID).Sum(x => x.Counted) : (decimal?)null;
+
                 // Recalc number of subs returned on this summary
                 SubsReturned =
                     (byte)((Counted1 != null ? 1 : 0) +
@@ -557,26 +566,14 @@ namespace Pegasus.Stocktake
                     {
                         status = "S";
                     }
-                    // Counts are compared only for traceable items with an imbalanced number.
-                    // isNotSerialItem is true for type N and for any item whose numbers all
-                    // balance.
-                    if (!isNotSerialItem && StatusDisagree())
+                    // Counts are compared for type N, and for traceable items only when a number
+                    // is imbalanced; isNotSerialItem is true when all their numbers balance.
+                    if ((TraceableType == "N" || !isNotSerialItem) && StatusDisagree())
                     {
                         status = "D";
                     }
                 }
-                // The status is set from the counts held before the refresh below. Counted1 to
-                // Counted3 are then reloaded from the worksheets.
                 Status = status;
-
-                // Update Counted1 from sheet row Counted
-                this.Counted1 = SubID1 != null ? SDetails.GetDetailsOnWorksheet(SubID1.Value).FindAll(x => !x.Dropped && x.SummaryID == this.ID).Sum(x => x.Counted) : (decimal?)null;
-
-                // Update Counted2 from sheet row Counted
-                this.Counted2 = SubID2 != null ? SDetails.GetDetailsOnWorksheet(SubID2.Value).FindAll(x => !x.Dropped && x.SummaryID == this.ID).Sum(x => x.Counted) : (decimal?)null;
-
-                // Update Counted3 from sheet row Counted
-                this.Counted3 = SubID3 != null ? SDetails.GetDetailsOnWorksheet(SubID3.Value).FindAll(x => !x.Dropped && x.SummaryID == this.ID).Sum(x => x.Counted) : (decimal?)null;
 
                 // The first non-null count wins. For example, Counted1 null and Counted2 5 gives
                 // ChosenCount 5.

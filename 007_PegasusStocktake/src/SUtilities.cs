@@ -27,7 +27,7 @@ namespace Pegasus.Stocktake {
                 // A missing value or key yields the default empty string, which is cached like any
                 // other, so the registry is not re-read for that setting until the process
                 // restarts.
-                path = Registry.GetValue(@"HKEY_LOCAL_MACHINE\SOFTWARE\Pegasus\Stocktake", setting, string.Empty).ToString();
+                path = (Registry.GetValue(@"HKEY_LOCAL_MACHINE\SOFTWARE\Pegasus\Stocktake", setting, string.Empty) ?? string.Empty).ToString();
                 // The dictionary has no lock, so two threads missing the cache on the same setting
                 // at once can both reach Add, and the second throws a duplicate key exception.
                 cachedRegistry.Add(setting, path);
@@ -102,8 +102,9 @@ namespace Pegasus.Stocktake {
                     case "datetime":
                         // The output is ISO 8601 with milliseconds, which SQL Server reads the
                         // same way under any language or date-format setting. For example 5 Mar
-                        // 2021 14:07:09.250 becomes N'2021-03-05T14:07:09.250'.
-                        outputString = string.Format("N'{0:yyyy-MM-dd}T{0:HH:mm:ss.fff}'", value);
+                        // 2021 14:07:09.250 becomes N'2021-03-05T14:07:09.250'. The invariant culture
+                        // keeps ':' as the time separator.
+                        outputString = string.Format(System.Globalization.CultureInfo.InvariantCulture, "N'{0:yyyy-MM-dd}T{0:HH:mm:ss.fff}'", value);
                         break;
                     case "int":
                     case "short":
@@ -112,10 +113,9 @@ namespace Pegasus.Stocktake {
                     case "int32":
                     case "decimal":
                     case "double":
-                        // Numbers are written with the current culture, so a culture that uses a
-                        // comma for the decimal point would put a comma into a decimal or double
-                        // literal.
-                        outputString = value.ToString();
+                        // Numbers are written with the invariant culture, so a decimal or double
+                        // literal keeps its '.' whatever the current culture.
+                        outputString = Convert.ToString(value, System.Globalization.CultureInfo.InvariantCulture);
                         break;
                     default:
                         // Types not listed, such as long, float and Guid, always throw here rather

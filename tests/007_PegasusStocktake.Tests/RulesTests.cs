@@ -1,6 +1,7 @@
 using System;
 using System.Collections.Generic;
 using System.ComponentModel;
+using System.Globalization;
 using System.IO;
 using System.Linq;
 using Xunit;
@@ -36,6 +37,7 @@ namespace Pegasus.Stocktake.Tests
         [InlineData("1/12", 12, 0, null)]
         [InlineData("/", 12, 0, 0.0)]
         [InlineData("1.5", 0, 2, 150.0)]
+        [InlineData("1.15", 0, 2, 115.0)]
         [InlineData("x+2", 0, 0, 2.0)]
         [InlineData("abc", 0, 2, null)]
         public void QuantityReadsWhatIsTyped(string text, int factor, int dps, double? raw)
@@ -98,6 +100,9 @@ namespace Pegasus.Stocktake.Tests
             traceable.Recalc(Lines(("", 5), ("", 5), ("J", 9)));
             Assert.Equal(string.Empty, traceable.Status);
             Assert.Equal(5, traceable.Chosen);
+            traceable.Recalc(Lines(("L", null), ("J", 9), ("", 5), ("", 5)));
+            Assert.Equal(string.Empty, traceable.Status);
+            Assert.Equal(5, traceable.Chosen);
             traceable.Status = "A";
             traceable.Recalc(Lines(("", 1), ("", 2)));
             Assert.Equal("A", traceable.Status);
@@ -119,6 +124,7 @@ namespace Pegasus.Stocktake.Tests
             summary.Recalc();
             Assert.Equal("P", summary.Status);
             first.Status = "S";
+            first.Counted = 8;
             summary.Recalc();
             Assert.Equal("S", summary.Status);
             Assert.Null(summary.ChosenCount);
@@ -129,6 +135,11 @@ namespace Pegasus.Stocktake.Tests
             Assert.Equal(string.Empty, summary.Status);
             Assert.Equal(7, summary.ChosenCount);
             Assert.Equal(2, summary.SubsReturned);
+
+            second.Counted = 9;
+            summary.Recalc();
+            Assert.Equal("D", summary.Status);
+            Assert.Null(summary.ChosenCount);
         }
 
         [Theory]
@@ -157,6 +168,19 @@ namespace Pegasus.Stocktake.Tests
             Assert.Equal("0", false.ToSQL());
             Assert.Equal("N'2021-03-05T14:07:09.250'", new DateTime(2021, 3, 5, 14, 7, 9, 250).ToSQL());
             Assert.Throws<NotImplementedException>(() => 5L.ToSQL());
+
+            CultureInfo culture = CultureInfo.CurrentCulture;
+            CultureInfo.CurrentCulture = new CultureInfo("fi-FI");
+            try
+            {
+                Assert.Equal("-1.5", (-1.5m).ToSQL());
+                Assert.Equal("0.25", ((double?)0.25).ToSQL());
+                Assert.Equal("N'2021-03-05T14:07:09.250'", new DateTime(2021, 3, 5, 14, 7, 9, 250).ToSQL());
+            }
+            finally
+            {
+                CultureInfo.CurrentCulture = culture;
+            }
         }
 
         [Fact]
