@@ -92,7 +92,6 @@ namespace Pegasus.Stocktake
       this.Counted3 = new CQty((double?)summary.Counted3, summary.Factor, summary.DPs);
       this.Chosen = new CQty((double?)summary.ChosenCount, summary.Factor, summary.DPs);
       this.OriginalChosen = new CQty((double?)summary.ChosenCount, summary.Factor, summary.DPs);
-      this.Recalc();
       // A count can be chosen only if it exists and, unless FactorSplit is set, is a whole
       // multiple of Factor. With Factor 12, a count of 24 can be chosen and 30 cannot. Testing
       // Factor == 0 first avoids dividing by zero. The cast to long drops any fraction before the
@@ -118,6 +117,8 @@ namespace Pegasus.Stocktake
         this.Comment3 = this.Comment3 != string.Empty ? "Observations 3: " + this.Comment3 : string.Empty;
       else
         this.Comment3 = this.Comment3 != string.Empty ? "Observations 3 (" + summary.Operative3 + "): " + this.Comment3 : string.Empty;
+      // Recalc runs once the comments are set, as it hides the empty comment rows.
+      this.Recalc();
       this.IsSerialItem = false;
     }
     /// <summary>
@@ -157,7 +158,6 @@ namespace Pegasus.Stocktake
       this.Counted3 = new CQty((double?)c3, summary.Factor, summary.DPs);
       this.Chosen = new CQty((double?)barcode.Chosen, summary.Factor, summary.DPs);
       this.OriginalChosen = new CQty((double?)barcode.Chosen, summary.Factor, summary.DPs);
-      this.Recalc();
       // Divisibility here is tested against the summary-level count, while whether a value exists
       // comes from this entry's count.
       this.CanPick1 = this.Counted1.QtyRaw.HasValue && (summary.FactorSplit || summary.Factor == 0 || (long)summary.Counted1.Value % summary.Factor == 0);
@@ -194,6 +194,7 @@ namespace Pegasus.Stocktake
         this.Comment3 = this.Comment3 != string.Empty ? "Observations 3: " + this.Comment3 : string.Empty;
       else
         this.Comment3 = this.Comment3 != string.Empty ? "Observations 3 (" + operative + "): " + this.Comment3 : string.Empty;
+      this.Recalc();
 
       // Marked as a serial item only for traceable type "S" that has a serial number, so an
       // unassigned entry is not treated as serial.

@@ -24,7 +24,7 @@ namespace Pegasus.Stocktake
         internal bool Bonded { get; set; }
         internal decimal WeightEach { get; set; }
         internal decimal VolumeEach { get; set; }
-        internal int ValueEach { get; set; }
+        internal decimal ValueEach { get; set; }
         internal decimal MinAcceptable { get; set; }
         internal decimal MaxAcceptable { get; set; }
         internal string CountFrequency { get; set; }

@@ -159,8 +159,8 @@ namespace Pegasus.Stocktake
             // The header must be inserted first, because each summary below needs header.ID.
             AddHeader ( header );
             SGlobals.ActiveHeader = header.ID;
-            // The stock items are blocked before copying; nothing here unblocks them, including on
-            // rollback.
+            // The stock items are blocked before copying; an item that gives no summary is unblocked
+            // below, so a rollback leaves none blocked.
             SOpera.BlockStockItems ( systemNumber, companyCode );
             SStockItems.LoadStockItemsForCompany ( currentCompany.ID );
             var operaStockItems = SOpera.StockItems.FindAll ( x => x.GridSelect );
@@ -298,6 +298,10 @@ namespace Pegasus.Stocktake
                     SSummaries.AddSummary ( thisSummary );
                     itemsAdded = true;
                 }
+                else
+                {
+                    SOpera.UnblockStockItems ( systemNumber, companyCode, item.WarehouseRef, item.StockRef.PadRight ( 16 ) );
+                }
             }
             // The active header is not reset here and still points at the deleted ID.
             if ( !itemsAdded )
@@ -313,7 +317,7 @@ namespace Pegasus.Stocktake
 
         /// <summary>
         /// Deletes the child tables before the header. Batch serials go before summaries, because
-        /// they are found through the summary rows. The cached list is not updated.
+        /// they are found through the summary rows. The header also leaves the cached list.
         /// </summary>
         internal static void DeleteHeader ( int id )
         {
@@ -325,6 +329,7 @@ namespace Pegasus.Stocktake
             sb.AppendFormat ( "DELETE FROM Audit WHERE au_headerid={0}\n\n", id );
             sb.AppendFormat ( "DELETE FROM StocktakeHeader WHERE sh_id={0}\n", id );
             SStocktakeDatabase.RunCommandWithCount ( sb.ToString ( ) );
+            allHeaders.RemoveAll ( x => x.ID == id );
         }
     }
 }

@@ -39,9 +39,7 @@ namespace Pegasus.Stocktake
                 stockItem.Bonded = row.Field<bool>("it_bonded");
                 stockItem.WeightEach = row.Field<decimal>("it_weightper");
                 stockItem.VolumeEach = row.Field<decimal>("it_volper");
-                // Value is read as int while weight and volume are decimal, so the column type
-                // must match.
-                stockItem.ValueEach = row.Field<int>("it_valper");
+                stockItem.ValueEach = row.Field<decimal>("it_valper");
                 stockItem.MinAcceptable = row.Field<decimal>("it_minacceptable");
                 stockItem.MaxAcceptable = row.Field<decimal>("it_maxacceptable");
                 stockItem.CountFrequency = row.Field<string>("it_countfrequency");

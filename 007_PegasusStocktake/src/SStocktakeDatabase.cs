@@ -99,8 +99,9 @@ namespace Pegasus.Stocktake {
             }
             OleDbCommand sqlCommand = new OleDbCommand(selectStatement, connection);
             // The cast requires the first column to be a string type; a non-string column throws
-            // InvalidCastException. No rows, or a NULL value, both give "".
-            string returnValue = (string)sqlCommand.ExecuteScalar();
+            // InvalidCastException. No rows, or a NULL value (DBNull), both give "".
+            object scalar = sqlCommand.ExecuteScalar();
+            string returnValue = scalar is DBNull ? null : (string)scalar;
             if (closeComplete) {
                 CloseConnection();
             }

@@ -162,6 +162,10 @@ namespace Pegasus.Stocktake
                     sqlCommand.Append(SUtilities.ToSQL(batchSerial.Status) + ");");
                 }
                 SStocktakeDatabase.RunCommandWithCount(sqlCommand.ToString());
+                // The lines were inserted in list order, so their new IDs come back in that order.
+                DataRowCollection ids = SStocktakeDatabase.GetDataSet("select tr_id from BatchSerial where tr_summary=" + SUtilities.ToSQL(lastID) + " order by tr_id").Tables[0].Rows;
+                for (int i = 0; i < ids.Count; i++)
+                    summary.TraceableNumbers[i].SetID(ids[i].Field<int>("tr_id"));
             }
 
             return lastID;
@@ -369,9 +373,7 @@ namespace Pegasus.Stocktake
                                     foreach (CBatchSerial batchSerial in summary.TraceableNumbers.FindAll(x => x.Status == "A" || x.Status == ""))
                                     {
                                         // The traceable reference sent is batch followed by
-                                        // serial. The error match further down compares against
-                                        // serial followed by batch, which gives the same text only
-                                        // when one of the two is empty.
+                                        // serial, as the error match further down compares it.
                                         SOperaImporter.AddItemForUpdate(summary.StockRef, batchSerial.Batch + batchSerial.SerialNo,
                                             (int)batchSerial.Split, (double)batchSerial.Chosen.Value, batchSerial.Bin, forced, summary.CostBasis);
                                     }
@@ -407,7 +409,7 @@ namespace Pegasus.Stocktake
                                 // Parent batch / serial number
                                 foreach (CBatchSerial traceable in summary.TraceableNumbers)
                                 {
-                                    if (errors.Exists(x => x.StockRef == summary.StockRef && x.TraceableRef == (traceable.SerialNo + traceable.Batch) && x.IsTemporary == false))
+                                    if (errors.Exists(x => x.StockRef == summary.StockRef && x.TraceableRef == (traceable.Batch + traceable.SerialNo) && x.IsTemporary == false))
                                     {
                                         // This traceable number was not updated on Opera and so a writeback was needed
                                         traceable.Status = "Z";

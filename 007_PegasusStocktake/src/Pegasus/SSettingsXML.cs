@@ -111,10 +111,9 @@ namespace Pegasus
                     var msg = $"Unable to write settings file at \n{SUtilities.GetStocktakeRegistrySetting("DataPath")}\n" +
                               string.Format("\nError: {0}", ex.Message);
 
+                    // The settings stay in memory, so the program goes on with them and a later save
+                    // can write them.
                     SStandardDialogs.MessageBoxOKOnly("Error while writing settings file.", msg);
-                    
-                    // We must clear the settings to prevent errors and crashes when the update settings are run multiple times.
-                    settings.Clear();
                 }
             }
 

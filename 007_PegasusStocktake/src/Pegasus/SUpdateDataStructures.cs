@@ -85,21 +85,24 @@ namespace Pegasus
       }
 
       /// <summary>
-      /// Each command opens and then drops its own connection, so the master-catalog and
-      /// database-catalog overloads never share one.
+      /// Each command opens and then drops its own connection, also when it fails, so the
+      /// master-catalog and database-catalog overloads never share one.
       /// </summary>
       private static int RunCommand(string serverName, string commandStatement)
       {
         DefineConnection(serverName);
-        OpenConnection();
-
         var rowsAffected = 0;
-
-        var cmd = new SqlCommand(commandStatement, connection);
-        rowsAffected = cmd.ExecuteNonQuery();
-
-        CloseConnection();
-        UndefineConnection();
+        try
+        {
+          OpenConnection();
+          var cmd = new SqlCommand(commandStatement, connection);
+          rowsAffected = cmd.ExecuteNonQuery();
+        }
+        finally
+        {
+          CloseConnection();
+          UndefineConnection();
+        }
 
         return rowsAffected;
       }
@@ -107,15 +110,18 @@ namespace Pegasus
       private static int RunCommand(string serverName, string databaseName, string commandStatement)
       {
         DefineConnection(serverName, databaseName);
-        OpenConnection();
-
         var rowsAffected = 0;
-
-        var cmd = new SqlCommand(commandStatement, connection);
-        rowsAffected = cmd.ExecuteNonQuery();
-
-        CloseConnection();
-        UndefineConnection();
+        try
+        {
+          OpenConnection();
+          var cmd = new SqlCommand(commandStatement, connection);
+          rowsAffected = cmd.ExecuteNonQuery();
+        }
+        finally
+        {
+          CloseConnection();
+          UndefineConnection();
+        }
 
         return rowsAffected;
       }

@@ -39,7 +39,7 @@ CREATE TABLE StockItem (
     it_bonded bit NULL,
     it_weightper decimal(18,4) NULL,
     it_volper decimal(18,4) NULL,
-    it_valper int NULL,
+    it_valper decimal(18,4) NULL,
     it_minacceptable decimal(18,4) NULL,
     it_maxacceptable decimal(18,4) NULL,
     it_countfrequency nvarchar(50) NULL,
