@@ -48,11 +48,12 @@ namespace Pegasus.Stocktake
 
         /// <summary>
         /// Does nothing when the template has no PART_FindToolBarHost or its content is not a
-        /// HeaderedItemsControl, so it is safe to call before the template is applied.
+        /// HeaderedItemsControl, or there is no template yet, so it is safe to call before the
+        /// template is applied.
         /// </summary>
         private void UpdateFindControlVisibility()
         {
-            object resource = Template.FindName("PART_FindToolBarHost", this);
+            object resource = Template?.FindName("PART_FindToolBarHost", this);
             ContentControl findToolBarHost = resource as ContentControl;
             if (findToolBarHost != null)
             {

@@ -17,6 +17,7 @@ namespace Pegasus.Stocktake
 		private PrintDialog printDialog;
 		private string documentTitle = string.Empty;
 		private string tempFileName = string.Empty;
+		private XpsDocument xpsDocument;
 
 		/// <summary>
 		/// Instantiates a new instance of the PrintPreviewer class.
@@ -56,7 +57,8 @@ namespace Pegasus.Stocktake
 			// the XPS package below starts as a new, empty file.
 			System.IO.File.Delete(tempFileName);
 
-			using (XpsDocument xpsDocument = new XpsDocument(tempFileName, System.IO.FileAccess.ReadWrite))
+			// The package stays open while the viewer loads its pages; Cleanup closes it.
+			xpsDocument = new XpsDocument(tempFileName, System.IO.FileAccess.ReadWrite);
 			{
 				XpsDocumentWriter docWriter = XpsDocument.CreateXpsDocumentWriter(xpsDocument);
 				VisualsToXpsDocument docWriterCollator = (VisualsToXpsDocument)docWriter.CreateVisualsCollator();
@@ -88,10 +90,11 @@ namespace Pegasus.Stocktake
 		}
 
 		/// <summary>
-		/// Deletes only the file made by the most recent SetDocument call.
+		/// Closes and deletes only the file made by the most recent SetDocument call.
 		/// </summary>
 		internal void Cleanup()
 		{
+			xpsDocument.Close();
 			System.IO.File.Delete(tempFileName);
 		}
 	}

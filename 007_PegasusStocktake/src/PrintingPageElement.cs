@@ -8,8 +8,8 @@ using System.Windows.Media;
 namespace Pegasus.Stocktake
 {
     /// <summary>
-    /// All layout state is static, so only one page may render at a time; constructing a page
-    /// replaces the element list every page renders from.
+    /// Each page keeps its own element list; the layout state is static, so only one page may
+    /// render at a time.
     /// </summary>
     public class PrintingPageElement : UserControl
     {
@@ -17,7 +17,7 @@ namespace Pegasus.Stocktake
         private const double HeaderHeight = 25;
         private const double LineHeight = 20;
         private const double DefaultPoints = 12;                        //standard print size
-        private static List<CPrintElement> elementsToPrint;
+        private List<CPrintElement> elementsToPrint;
         private static Point curPoint;                                  //the current point
         private static double usableWidth;                              //the usable width of a page
         private static double usableHeight;                             //the usable height of the page
@@ -29,8 +29,6 @@ namespace Pegasus.Stocktake
         /// </param>
         public PrintingPageElement(List<CPrintElement> elementsList)
         {
-            // Static: the most recently constructed page's list is what any page draws on its next
-            // OnRender.
             elementsToPrint = elementsList;
             Margin = new Thickness(PageMargin);
         }

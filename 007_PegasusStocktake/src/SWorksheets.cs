@@ -445,6 +445,9 @@ namespace Pegasus.Stocktake
             {
                 // Print portrait layout
                 elementPage = 1;
+                // Each sheet starts with the item heading, even for the previous sheet's summary.
+                lastElementID = -1;
+                forwardDistribution = true;
 
                 // Print the common Page Header
                 string thePageHeader = string.Format("{0}|{1}|{2}|{3}|{4:0000}|{5}", SHeaders.GetHeader(SGlobals.ActiveHeader).Description, SHeaders.GetHeader(SGlobals.ActiveHeader).CompanyName, DateTime.Now.ToString("G"), sheet.Operative, sheet.Sub, elementPage);

@@ -129,11 +129,11 @@ namespace Pegasus.Stocktake
                     // shown at once.
                     SUtilities.Broadcast(ViewModelLocator.ConflictStatic, string.Format("This¬ShowWindowModal¬AuditGroup¬{0}", auditID));
                 }
-            }
 
-            // The window closes whether or not the consistency check passed, so an inconsistent
-            // selection discards the choices.
-            SUtilities.Broadcast(this, "This¬Close");
+                // The window closes only once the consistency check has passed, so an inconsistent
+                // selection stays open for correction.
+                SUtilities.Broadcast(this, "This¬Close");
+            }
         }
 
         /// <summary>

@@ -327,11 +327,11 @@ namespace Pegasus.Stocktake
             // Test whether there are details in the text boxes.
             if (BatchSerial != string.Empty)
             {
-                // Only a non-empty batch or serial counts as pending input; a failing add still
-                // carries on saving the list.
+                // Only a non-empty batch or serial counts as pending input; a failing add keeps the
+                // form open, with its errors shown, and saves nothing.
                 if (SStandardDialogs.MessageBoxYesNo("Pegasus Stocktake", "You have not added these details to the list of discovered items.\n\nDo you want to add the item?", SConstants.ePegMessageBoxDefault.First) == 0)
                 {
-                    DoAdd();
+                    if (!AddItem()) return;
                 }
             }
 

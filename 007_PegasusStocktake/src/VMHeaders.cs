@@ -208,6 +208,7 @@ namespace Pegasus.Stocktake
 				RaisePropertyChanged("CanView");
 				RaisePropertyChanged("CanViewWorksheets");
 				RaisePropertyChanged("CanClose");
+				RaisePropertyChanged("CanDelete");
 			}
 		}
 

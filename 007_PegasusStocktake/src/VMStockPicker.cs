@@ -107,7 +107,7 @@ namespace Pegasus.Stocktake
     }
 
     /// <summary>
-    /// Refills the filters and grid and records the current ticks as the last accepted selection.
+    /// Refills the filters and grid and restores the last accepted selection to the ticks.
     /// </summary>
     internal void ReuseOperaDetails()
     {
@@ -116,8 +116,9 @@ namespace Pegasus.Stocktake
       FillMainList();
       foreach (COperaStockItem stockItem in ItemList)
       {
-        stockItem.LastGridSelect = stockItem.GridSelect;
+        stockItem.GridSelect = stockItem.LastGridSelect;
       }
+      RaisePropertyChanged("CanAccept");
     }
 
     /// <summary>
