@@ -41,21 +41,32 @@ namespace Pegasus.DashboardsInterface
                 SQLStatement Statement = new SQLStatement(SQL);
                 OleDbCommand OleDbCommand = OleDbConnection.CreateCommand();
                 OleDbCommand.CommandText = Statement.PreparedForChoicesRead(Field);
-                // The connection is opened and closed around each read; an exception after Open
-                // leaves it open.
-                OleDbConnection.Open();
-                OleDbDataReader OleDbDataReader = OleDbCommand.ExecuteReader();
-                ChoiceArrayList.Clear();
-                while (OleDbDataReader.Read())
+                // The connection is opened and closed around each read, also when it fails; a
+                // failed read is run again on the next call.
+                try
                 {
-                    // Nulls and values that are blank after trimming are not offered as choices.
-                    if (!OleDbDataReader.IsDBNull(0))
+                    OleDbConnection.Open();
+                    OleDbDataReader OleDbDataReader = OleDbCommand.ExecuteReader();
+                    ChoiceArrayList.Clear();
+                    while (OleDbDataReader.Read())
                     {
-                        string Value = OleDbDataReader.GetValue(0).ToString().Trim();
-                        if (Value != "") ChoiceArrayList.Add(Value);
+                        // Nulls and values that are blank after trimming are not offered as choices.
+                        if (!OleDbDataReader.IsDBNull(0))
+                        {
+                            string Value = OleDbDataReader.GetValue(0).ToString().Trim();
+                            if (Value != "") ChoiceArrayList.Add(Value);
+                        }
                     }
                 }
-                OleDbConnection.Close();
+                catch
+                {
+                    ChoiceField = ChoiceSQL = null;
+                    throw;
+                }
+                finally
+                {
+                    OleDbConnection.Close();
+                }
             }
             return ChoiceArrayList;
         }
@@ -83,14 +94,26 @@ namespace Pegasus.DashboardsInterface
 						// The WHERE clause becomes 0=1, so only the schema comes back, with no
 						// rows.
 						OleDbCommand.CommandText = Statement.PreparedForFieldsRead();
-						OleDbConnection.Open();
-						OleDbDataReader OleDbDataReader = OleDbCommand.ExecuteReader();
-						for (int Index = 0; Index < OleDbDataReader.FieldCount; Index++)
+						try
 						{
-							FieldArrayList.Add(OleDbDataReader.GetName(Index));
-							TypeArrayList.Add(OleDbDataReader.SimpleDataType(Index));
+							OleDbConnection.Open();
+							OleDbDataReader OleDbDataReader = OleDbCommand.ExecuteReader();
+							for (int Index = 0; Index < OleDbDataReader.FieldCount; Index++)
+							{
+								FieldArrayList.Add(OleDbDataReader.GetName(Index));
+								TypeArrayList.Add(OleDbDataReader.SimpleDataType(Index));
+							}
 						}
-						OleDbConnection.Close();
+						catch
+						{
+							// A failed read is run again on the next call.
+							FieldSQL = null;
+							throw;
+						}
+						finally
+						{
+							OleDbConnection.Close();
+						}
 					}
 				}
 		    }

@@ -337,6 +337,16 @@ namespace Pegasus.DashboardsInterface.Tests
         }
 
         [Fact]
+        public void ColumnDetails_ReadAgainAfterAFailedQuery()
+        {
+            DashboardsInterface Dashboards = OpenDb(NewFolder());
+            Assert.ThrowsAny<Exception>(() => Dashboards.GetSqlTypes("Select nosuch From customers"));
+            Assert.Equal("CN", Dashboards.GetSqlTypes("Select name, orders From customers"));
+            Assert.ThrowsAny<Exception>(() => Dashboards.GetDashboardItemChoices("6002", "nosuch"));
+            Assert.Equal("\u0001North\u0001South", Dashboards.GetDashboardItemChoices("6002", "region"));
+        }
+
+        [Fact]
         public void UserFilters_ReadersSeeTheFilteredItem()
         {
             DashboardsInterface Dashboards = OpenDb(NewFolder());
