@@ -48,9 +48,8 @@ namespace Pegasus.DashboardsInterface
             string String = string.Empty;
             for (int i = 0; i < ArrayList.Count; i++)
             {
-                // A skip at the last index reads one place past the end and throws.
                 i += i % Count == Ignore ? 1 : 0;
-                String += string.Format("{0}{1}", Token, ArrayList[i]);
+                if (i < ArrayList.Count) String += string.Format("{0}{1}", Token, ArrayList[i]);
             }
             return String;
         }
@@ -62,10 +61,9 @@ namespace Pegasus.DashboardsInterface
 
         public static string AdjacentEntry(this ArrayList ArrayList, string Entry, bool Previous)
         {
-            // Position 0 is treated as absent, so with Previous the entry before the second item
-            // is never returned.
+            // An absent entry has no neighbour.
             int EntryPosition = ArrayList.IndexOf(Entry) + (Previous ? -1 : 1);
-            return EntryPosition > 0 && EntryPosition < ArrayList.Count ? ArrayList[EntryPosition].ToString() : string.Empty;
+            return ArrayList.Contains(Entry) && EntryPosition >= 0 && EntryPosition < ArrayList.Count ? ArrayList[EntryPosition].ToString() : string.Empty;
         }
         
 		public static string DashboardsDataType(this string SimpleDataType)
