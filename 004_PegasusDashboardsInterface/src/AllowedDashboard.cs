@@ -34,17 +34,15 @@ namespace Pegasus.DashboardsInterface
         }
 
         /// <summary>
-        /// Items is a space-separated list of item ids; splitting on single spaces yields empty
-        /// entries for repeated spaces.
+        /// Items is a space-separated list of item ids; the empty entries that repeated spaces
+        /// give are skipped.
         /// </summary>
         public AllowedDashboard(string id, string items)
         {
             Id = id;
             foreach (string item in items.Split(' '))
             {
-                // Tests the dashboard Id rather than the item, so a non-blank dashboard Id adds
-                // every split entry, including empty ones.
-                if (Id.Trim().Length > 0)
+                if (item.Trim().Length > 0)
                     AllowedItems.Add(new AllowedItem(item));
             }
         }

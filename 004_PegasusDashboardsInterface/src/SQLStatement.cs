@@ -273,11 +273,11 @@ namespace Pegasus.DashboardsInterface
             if (Placed >= 0)
             {
                 // Last counts past the terminator; a failed IndexOf still gives 3 or 0, so the
-                // check passes only for SQL Server.
+                // check can pass only for SQL Server.
                 int Last = Filter.IndexOf(Globals.SqlServer()? " = 1" : ")",Placed) + (Globals.SqlServer()? 4 : 1);
-                if (Last > 0)
+                if (Last > Placed)
                 {
-                    Filter = Filter.Remove(Placed, Last);
+                    Filter = Filter.Remove(Placed, Last - Placed);
                     // The fixed 6 and 1 trim assume the removed filter was joined as "X And
                     // (...)".
                     if (Filter.Length > 0) Filter = Filter.Substring(6);

@@ -91,6 +91,7 @@ namespace Pegasus.DashboardsInterface
             {
                 Error = e.Message;
             }
+            OleDbCommand.Dispose();
             return Match;
         }
     }

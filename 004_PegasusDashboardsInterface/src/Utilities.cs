@@ -176,6 +176,9 @@ namespace Pegasus.DashboardsInterface
 
     internal static class Utilities
     {  
+        // A serializer made with a root attribute is not cached by the framework: one per type is kept here.
+        static readonly Hashtable Serializers = new Hashtable();
+
 		internal static object Load(Type Type, string DataPath)
         {
             return Load(Type, DataPath, false);
@@ -190,7 +193,7 @@ namespace Pegasus.DashboardsInterface
 
             // The root element name is the type name, matching Save.
             XmlRootAttribute XmlRoot = new XmlRootAttribute(Type.Name);
-            XmlSerializer XmlSerializer = new XmlSerializer(Type, XmlRoot);
+            XmlSerializer XmlSerializer = (XmlSerializer)(Serializers[Type] ?? (Serializers[Type] = new XmlSerializer(Type, XmlRoot)));
             FileStream FileStream = null;
             try
             {
@@ -221,7 +224,7 @@ namespace Pegasus.DashboardsInterface
         internal static void Save(object Object, string FilePath, bool PathIsFile)
         {
             XmlRootAttribute XmlRoot = new XmlRootAttribute(Object.GetType().Name);
-            XmlSerializer XmlSerializer = new XmlSerializer(Object.GetType(), XmlRoot);
+            XmlSerializer XmlSerializer = (XmlSerializer)(Serializers[Object.GetType()] ?? (Serializers[Object.GetType()] = new XmlSerializer(Object.GetType(), XmlRoot)));
             FileStream FileStream = null;
             string OurPath = PathIsFile? FilePath : Path.ChangeExtension(Path.Combine(FilePath, Object.GetType().Name), "xml");
             try

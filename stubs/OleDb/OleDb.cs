@@ -59,7 +59,7 @@ namespace System.Data.OleDb
         }
     }
 
-    internal sealed class OleDbCommand
+    internal sealed class OleDbCommand : IDisposable
     {
         private readonly SqlCommand SqlCommand;
 
@@ -82,6 +82,11 @@ namespace System.Data.OleDb
         public OleDbDataReader ExecuteReader()
         {
             return new OleDbDataReader(SqlCommand.ExecuteReader());
+        }
+
+        public void Dispose()
+        {
+            SqlCommand.Dispose();
         }
     }
 
