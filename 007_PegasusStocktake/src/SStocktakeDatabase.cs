@@ -112,14 +112,16 @@ namespace Pegasus.Stocktake {
         /// runs a SELECT query returning a a DataSet object
         /// </summary>
         /// <param name="selectStatement">the select statement to run</param>
+        /// <param name="values">the values of its ? parameters, in order</param>
         /// <returns>the dataset object</returns>
-        internal static DataSet GetDataSet(string selectStatement) {
+        internal static DataSet GetDataSet(string selectStatement, params object[] values) {
             DefineConnection();
             OpenConnection();
             // The audit is written before the query runs, so a statement that then fails is still
             // recorded.
             AddToAuditLog("SDGS", "GetDataSet", selectStatement);
             OleDbDataAdapter sqlAdapter = new OleDbDataAdapter(selectStatement, connection);
+            foreach (object value in values) sqlAdapter.SelectCommand.Parameters.AddWithValue("?", value);
             DataSet returnValue = new DataSet();
             try {
                 sqlAdapter.Fill(returnValue);

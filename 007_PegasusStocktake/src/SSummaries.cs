@@ -163,7 +163,7 @@ namespace Pegasus.Stocktake
                 }
                 SStocktakeDatabase.RunCommandWithCount(sqlCommand.ToString());
                 // The lines were inserted in list order, so their new IDs come back in that order.
-                DataRowCollection ids = SStocktakeDatabase.GetDataSet("select tr_id from BatchSerial where tr_summary=" + SUtilities.ToSQL(lastID) + " order by tr_id").Tables[0].Rows;
+                DataRowCollection ids = SStocktakeDatabase.GetDataSet("select tr_id from BatchSerial where tr_summary=? order by tr_id", lastID).Tables[0].Rows;
                 for (int i = 0; i < ids.Count; i++)
                     summary.TraceableNumbers[i].SetID(ids[i].Field<int>("tr_id"));
             }
