@@ -4,7 +4,7 @@
 // Serves net.tcp://127.0.0.1:<port>/Scheduler until it is stopped (Ctrl+C or kill).
 // - GetServiceVersion answers the version given; IsConfigured is "True" while the data folder exists.
 // - RunCommand logs the command and its parameters here and answers success, or failure when not
-//   configured.
+//   configured; it logs "Session of <command> closed" when the client closes that session.
 // - ConvertFile re-encodes a Windows-1252 text file as UTF-8 (the real conversion is not known).
 // - The batch calls read and update <data folder>/batches.txt, one item a line:
 //   <batch id>,<reference>,<status letter>,<details>   (R ready, S sent, F failed)
@@ -15,6 +15,7 @@ using System.Collections.Generic;
 using System.IO;
 using System.Linq;
 using System.ServiceModel;
+using System.ServiceModel.Channels;
 using System.ServiceModel.Description;
 using System.Text;
 using System.Threading;
@@ -44,6 +45,10 @@ namespace SchedulerServer
         {
             var items = parameters?.Items ?? new Dictionary<string, string>();
             Console.WriteLine("RunCommand " + commandName);
+            // Mono raises Closed on its inner session channel only (its wrapper is looked through by reflection).
+            var session = (ICommunicationObject)OperationContext.Current.Channel;
+            session = session.GetType().GetField("channel", System.Reflection.BindingFlags.NonPublic | System.Reflection.BindingFlags.Instance)?.GetValue(session) as ICommunicationObject ?? session;
+            session.Closed += (sender, e) => Console.WriteLine("Session of " + commandName + " closed");
             foreach (var item in items)
                 Console.WriteLine("  " + item.Key + " = " + item.Value);
 
@@ -141,10 +146,11 @@ namespace SchedulerServer
             var address = "net.tcp://127.0.0.1:" + port + "/Scheduler";
             var host = new ServiceHost(new SchedulerService(args[1], Path.GetFullPath(args[2])));
             host.AddServiceEndpoint(typeof(ISchedulerMessage), new NetTcpBinding(SecurityMode.None), address);
-            // The client never closes its channels, so every one of them holds a session here.
+            // Every client channel holds a session here until the client closes it.
             host.Description.Behaviors.Add(new ServiceThrottlingBehavior { MaxConcurrentSessions = 10000, MaxConcurrentCalls = 100 });
             host.Open();
             NudgeAcceptLoop(host.ChannelDispatchers[0].Listener);
+            DropClosingChannels(host.ChannelDispatchers[0].Listener);
             Console.WriteLine("Scheduler stand-in " + args[1] + " listening on " + address);
             Thread.Sleep(Timeout.Infinite);
             return 0;
@@ -171,6 +177,31 @@ namespace SchedulerServer
                         foreach (var handle in handles.ToArray())
                             handle.Set();
             }) { IsBackground = true }.Start();
+        }
+
+        /// <summary>
+        /// Before Mono's net.tcp listener hands out a client it asks each channel it has handed out for
+        /// its remote end, and it lists a channel until that channel has closed: a channel whose client
+        /// has just closed the session has disposed its socket by then, the question throws and the new
+        /// client is lost (it waits for ever). The list is swapped for one that lets a channel go as soon
+        /// as it starts closing.
+        /// </summary>
+        static void DropClosingChannels(object listener)
+        {
+            const System.Reflection.BindingFlags Private = System.Reflection.BindingFlags.NonPublic | System.Reflection.BindingFlags.Instance;
+            listener = listener.GetType().GetField("inner_listener", Private)?.GetValue(listener) ?? listener; // the transaction-flow wrapper
+            var channels = listener.GetType().GetField("accepted_channels", Private);
+            if (channels?.FieldType == typeof(SynchronizedCollection<IDuplexSessionChannel>))
+                channels.SetValue(listener, new ChannelsLeftWhenClosing());
+        }
+
+        class ChannelsLeftWhenClosing : SynchronizedCollection<IDuplexSessionChannel>
+        {
+            protected override void InsertItem(int index, IDuplexSessionChannel item)
+            {
+                base.InsertItem(index, item);
+                item.Closing += (sender, e) => Remove(item);
+            }
         }
     }
 }

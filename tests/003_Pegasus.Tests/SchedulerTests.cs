@@ -39,8 +39,8 @@ public sealed class SchedulerFixture : IDisposable
         listener.Stop();
         var exe = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "SchedulerServer.exe");
         var start = new ProcessStartInfo("mono", $"\"{exe}\" {port} {version} \"{DataFolder}\"") { UseShellExecute = false, RedirectStandardOutput = true };
-        // Mono's net.tcp host holds a pool thread per open session (the client never closes its
-        // channels) and grows its pool slowly on a busy machine: let it start threads at once.
+        // Mono's net.tcp host holds a pool thread per open session and grows its pool slowly on a
+        // busy machine: let it start threads at once.
         start.EnvironmentVariables["MONO_THREADS_PER_CPU"] = "50";
         var server = Process.Start(start);
         servers.Add(server);
@@ -97,6 +97,13 @@ public class SchedulerTests : IClassFixture<SchedulerFixture>
             Assert.Equal(name + " run with 8 parameters.", command.MessageText());
         }
         Assert.True(fixture.WaitForLog("Override.AFH.Gov-Client-User-Agent = os-family=Windows&os-version=Microsoft%20Windows&device-manufacturer="));
+    }
+
+    [Fact]
+    public void Send_ClosesItsSession()
+    {
+        Assert.True(new Command().Send("Reports.Close"));
+        Assert.True(fixture.WaitForLog("Session of Reports.Close closed"), "the stand-in saw no end of the session");
     }
 
     [Fact]

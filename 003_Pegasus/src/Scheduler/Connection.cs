@@ -49,6 +49,13 @@ namespace Pegasus.Scheduler
             MakeActualProxy();
         }
 
+        void Close()
+        {
+            foreach (var opened in new[] { tcpProxy as ICommunicationObject, tcpFactory })
+                try { opened.Close(); }
+                catch { opened.Abort(); }
+        }
+
         string GetEndpoint()
         {
             var endpoint = string.Empty;
@@ -89,7 +96,10 @@ namespace Pegasus.Scheduler
                 MakeActualProxy();
 
             if (proxyCreated)
-                res = lambdaFunc.Invoke();
+            {
+                try { res = lambdaFunc.Invoke(); }
+                finally { Close(); }
+            }
             else
                 throw new InvalidOperationException("No defined target server to connect to");
 
