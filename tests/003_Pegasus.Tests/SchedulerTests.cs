@@ -174,7 +174,7 @@ public class SchedulerTests : IClassFixture<SchedulerFixture>
         Assert.Equal("*Error while getting item details", messaging.GetItemDetails(1, "NONE"));
         Assert.Equal(2005, messaging.LastErrorNumber);
         Assert.Equal("*Error while resending messages", messaging.ResendMessages("9:INV001"));
-        Assert.Equal(2005, messaging.LastErrorNumber);
+        Assert.Equal(2006, messaging.LastErrorNumber);
     }
 
     [Fact]

@@ -32,6 +32,7 @@ namespace Pegasus.SchedulerInterface
 			GetBatchStatusCounts = 2003,
 			GetBatchItems = 2004,
 			GetItemDetails = 2005,
+			ResendMessages = 2006,
 			CommonAttachment = 2007
 		}
 
@@ -225,9 +226,7 @@ namespace Pegasus.SchedulerInterface
 			}
 			catch (Exception exception)
 			{
-				// This reports GetItemDetails as the error code, so a resend failure cannot be
-				// told apart from an item-details failure by number alone.
-				StaticValues.SetError(StaticValues.ErrorCode.GetItemDetails, exception.Message);
+				StaticValues.SetError(StaticValues.ErrorCode.ResendMessages, exception.Message);
 				return "*Error while resending messages";
 			}
 		}
@@ -331,8 +330,7 @@ namespace Pegasus.SchedulerInterface
 			else
 				StaticValues.SetError(StaticValues.ErrorCode.InvalidVariant, "Invalid or no operaVariant specified.");
 
-			// A null user passes this check, because only the empty string is rejected.
-			if (operaUser != string.Empty)
+			if (!string.IsNullOrEmpty(operaUser))
 				activeUser = operaUser;
 			else
 				StaticValues.SetError(StaticValues.ErrorCode.OperaUser, "The operaUser must be specified.");
