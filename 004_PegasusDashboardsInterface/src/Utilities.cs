@@ -179,6 +179,11 @@ namespace Pegasus.DashboardsInterface
         // A serializer made with a root attribute is not cached by the framework: one per type is kept here.
         static readonly Hashtable Serializers = new Hashtable();
 
+        static XmlSerializer Serializer(Type Type, XmlRootAttribute XmlRoot)
+        {
+            return (XmlSerializer)(Serializers[Type] ?? (Serializers[Type] = new XmlSerializer(Type, XmlRoot)));
+        }
+
 		internal static object Load(Type Type, string DataPath)
         {
             return Load(Type, DataPath, false);
@@ -193,7 +198,7 @@ namespace Pegasus.DashboardsInterface
 
             // The root element name is the type name, matching Save.
             XmlRootAttribute XmlRoot = new XmlRootAttribute(Type.Name);
-            XmlSerializer XmlSerializer = (XmlSerializer)(Serializers[Type] ?? (Serializers[Type] = new XmlSerializer(Type, XmlRoot)));
+            XmlSerializer XmlSerializer = Serializer(Type, XmlRoot);
             FileStream FileStream = null;
             try
             {
@@ -224,7 +229,7 @@ namespace Pegasus.DashboardsInterface
         internal static void Save(object Object, string FilePath, bool PathIsFile)
         {
             XmlRootAttribute XmlRoot = new XmlRootAttribute(Object.GetType().Name);
-            XmlSerializer XmlSerializer = (XmlSerializer)(Serializers[Object.GetType()] ?? (Serializers[Object.GetType()] = new XmlSerializer(Object.GetType(), XmlRoot)));
+            XmlSerializer XmlSerializer = Serializer(Object.GetType(), XmlRoot);
             FileStream FileStream = null;
             string OurPath = PathIsFile? FilePath : Path.ChangeExtension(Path.Combine(FilePath, Object.GetType().Name), "xml");
             try
