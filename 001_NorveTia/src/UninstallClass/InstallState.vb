@@ -60,16 +60,16 @@ Public Class InstallState
     ''' </summary>
     Public ReadOnly Property SQLServer() As String
         Get
-            Dim LocalServer() As String
+            Dim ConnectionParts() As String
             Dim FoundServer As String = ""
             Dim i As Integer
 
-            LocalServer = SQLConnection.Split(New Char() {";"c})
-            For i = 0 To LocalServer.Length - 1
-                If LocalServer(i).ToUpper.StartsWith("SERVER=") Then
+            ConnectionParts = SQLConnection.Split(New Char() {";"c})
+            For i = 0 To ConnectionParts.Length - 1
+                If ConnectionParts(i).ToUpper.StartsWith("SERVER=") Then
                     ' 7 is the length of "SERVER=". Only the test is uppercased, so the value
                     ' keeps its case.
-                    FoundServer = LocalServer(i).Substring(7)
+                    FoundServer = ConnectionParts(i).Substring(7)
                     Exit For
                 End If
             Next
@@ -80,66 +80,66 @@ Public Class InstallState
 
     Public ReadOnly Property SQLDatabase() As String
         Get
-            Dim LocalServer() As String
-            Dim FoundServer As String = ""
+            Dim ConnectionParts() As String
+            Dim FoundDatabase As String = ""
             Dim i As Integer
 
-            LocalServer = SQLConnection.Split(New Char() {";"c})
-            For i = 0 To LocalServer.Length - 1
-                If LocalServer(i).ToUpper.StartsWith("DATABASE=") Then
+            ConnectionParts = SQLConnection.Split(New Char() {";"c})
+            For i = 0 To ConnectionParts.Length - 1
+                If ConnectionParts(i).ToUpper.StartsWith("DATABASE=") Then
                     ' 9 is the length of "DATABASE=".
-                    FoundServer = LocalServer(i).Substring(9)
+                    FoundDatabase = ConnectionParts(i).Substring(9)
                     Exit For
                 End If
             Next
 
-            Return FoundServer
+            Return FoundDatabase
         End Get
     End Property
 
 
     Public ReadOnly Property SQLUser() As String
         Get
-            Dim LocalServer() As String
-            Dim FoundServer As String = ""
+            Dim ConnectionParts() As String
+            Dim FoundUser As String = ""
             Dim i As Integer
 
             ' With integrated security no user or password is read and "" is returned. The test
             ' needs "=TRUE" with no spaces.
             If SQLConnection.ToUpper.Contains("INTEGRATED SECURITY=TRUE") = False Then
-                LocalServer = SQLConnection.Split(New Char() {";"c})
-                For i = 0 To LocalServer.Length - 1
-                    If LocalServer(i).ToUpper.StartsWith("UID=") Then
+                ConnectionParts = SQLConnection.Split(New Char() {";"c})
+                For i = 0 To ConnectionParts.Length - 1
+                    If ConnectionParts(i).ToUpper.StartsWith("UID=") Then
                         ' 4 is the length of "UID=".
-                        FoundServer = LocalServer(i).Substring(4)
+                        FoundUser = ConnectionParts(i).Substring(4)
                         Exit For
                     End If
                 Next
             End If
 
-            Return FoundServer
+            Return FoundUser
         End Get
     End Property
 
     Public ReadOnly Property SQLPassword() As String
         Get
-            Dim LocalServer() As String
-            Dim FoundServer As String = ""
+            Dim ConnectionParts() As String
+            Dim FoundPassword As String = ""
             Dim i As Integer
 
             If SQLConnection.ToUpper.Contains("INTEGRATED SECURITY=TRUE") = False Then
-                LocalServer = SQLConnection.Split(New Char() {";"c})
-                For i = 0 To LocalServer.Length - 1
-                    If LocalServer(i).ToUpper.StartsWith("PWD=") Then
+                ConnectionParts = SQLConnection.Split(New Char() {";"c})
+                For i = 0 To ConnectionParts.Length - 1
+                    If ConnectionParts(i).ToUpper.StartsWith("PWD=") Then
                         ' 4 is the length of "PWD=". A value containing ";" is cut at the first
                         ' semicolon.
-                        FoundServer = LocalServer(i).Substring(4)
+                        FoundPassword = ConnectionParts(i).Substring(4)
                         Exit For
                     End If
                 Next
             End If
 
-            Return FoundServer
+            Return FoundPassword
         End Get
     End Property
 End Class
