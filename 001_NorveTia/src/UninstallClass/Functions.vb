@@ -41,25 +41,20 @@ Public Class Functions
     ''' until it exits. Always returns ""; a program that cannot be started throws.
     ''' </summary>
     Private Shared Function RunInstaller(ByVal PathToMSIFile As String, ByVal Arguments As String) As String
-        Dim realMSI As System.Diagnostics.ProcessStartInfo = New System.Diagnostics.ProcessStartInfo()
+        Dim ProcessDetails As System.Diagnostics.ProcessStartInfo = New System.Diagnostics.ProcessStartInfo()
         Dim installProcess As Diagnostics.Process = Nothing
 
-        realMSI = New System.Diagnostics.ProcessStartInfo()
-        realMSI.FileName = PathToMSIFile
-        realMSI.Arguments = Arguments
-        realMSI.CreateNoWindow = True
-        realMSI.WorkingDirectory = IO.Path.GetTempPath
-        realMSI.WindowStyle = System.Diagnostics.ProcessWindowStyle.Hidden
+        ProcessDetails.FileName = PathToMSIFile
+        ProcessDetails.Arguments = Arguments
+        ProcessDetails.CreateNoWindow = True
+        ProcessDetails.WorkingDirectory = IO.Path.GetTempPath
+        ProcessDetails.WindowStyle = System.Diagnostics.ProcessWindowStyle.Hidden
         Try
-            installProcess = System.Diagnostics.Process.Start(realMSI)
+            installProcess = System.Diagnostics.Process.Start(ProcessDetails)
         Catch ex As Exception
             ' If the start with arguments throws, the program is tried again with no arguments.
-            Try
-                realMSI.Arguments = ""
-                installProcess = System.Diagnostics.Process.Start(realMSI)
-            Catch ex1 As Exception
-                Throw
-            End Try
+            ProcessDetails.Arguments = ""
+            installProcess = System.Diagnostics.Process.Start(ProcessDetails)
         End Try
         While installProcess.HasExited = False
             Threading.Thread.Sleep(100)
@@ -105,13 +100,8 @@ Public Class Functions
 
         Dim LinkDestFolder As String = Environment.GetEnvironmentVariable("ALLUSERSPROFILE") & "\Desktop"
         Dim WindowsClientVersion As Integer
-        Dim NewWindowsName As String
-        Dim LinkStartMenuFolder As String = Environment.GetEnvironmentVariable("ALLUSERSPROFILE") & "\Application Data"
-        Dim curfolder As String
-
-        If Not LinkStartMenuFolder.EndsWith("\") Then
-            LinkStartMenuFolder = LinkStartMenuFolder + "\"
-        End If
+        Dim SendToFolder As String
+        Dim ProfilesFolder As String
 
         'DELETE SHORTCUTS
         Try
@@ -133,13 +123,13 @@ Public Class Functions
         If WindowsClientVersion > 5 Then
             ' The parent of the current profile, such as C:\Users for C:\Users\name, is taken as
             ' the folder holding all profiles. Each subfolder is treated as a profile.
-            curfolder = Path.GetDirectoryName(My.Application.GetEnvironmentVariable("userprofile"))
-            For Each variable In My.Computer.FileSystem.GetDirectories(curfolder, FileIO.SearchOption.SearchTopLevelOnly)
-                NewWindowsName = variable & "\AppData\Roaming\Microsoft\Windows\SendTo"
+            ProfilesFolder = Path.GetDirectoryName(My.Application.GetEnvironmentVariable("userprofile"))
+            For Each ProfileFolder In My.Computer.FileSystem.GetDirectories(ProfilesFolder, FileIO.SearchOption.SearchTopLevelOnly)
+                SendToFolder = ProfileFolder & "\AppData\Roaming\Microsoft\Windows\SendTo"
                 ' Each profile has its own Try, so one unreadable profile does not stop the rest.
                 Try
-                    If File.Exists(Path.Combine(NewWindowsName, Common.ProductName & ".lnk")) Then
-                        File.Delete(Path.Combine(NewWindowsName, Common.ProductName & ".lnk"))
+                    If File.Exists(Path.Combine(SendToFolder, Common.ProductName & ".lnk")) Then
+                        File.Delete(Path.Combine(SendToFolder, Common.ProductName & ".lnk"))
                     End If
                 Catch ex As Exception
 
@@ -148,13 +138,13 @@ Public Class Functions
 
         Else
 
-            curfolder = Path.GetDirectoryName(My.Application.GetEnvironmentVariable("userprofile"))
-            For Each variable In My.Computer.FileSystem.GetDirectories(curfolder, FileIO.SearchOption.SearchTopLevelOnly)
+            ProfilesFolder = Path.GetDirectoryName(My.Application.GetEnvironmentVariable("userprofile"))
+            For Each ProfileFolder In My.Computer.FileSystem.GetDirectories(ProfilesFolder, FileIO.SearchOption.SearchTopLevelOnly)
                 ' Before Vista, Send To sits directly in the profile folder.
-                NewWindowsName = variable & "\SendTo"
+                SendToFolder = ProfileFolder & "\SendTo"
                 Try
-                    If File.Exists(Path.Combine(NewWindowsName, Common.ProductName & ".lnk")) Then
-                        File.Delete(Path.Combine(NewWindowsName, Common.ProductName & ".lnk"))
+                    If File.Exists(Path.Combine(SendToFolder, Common.ProductName & ".lnk")) Then
+                        File.Delete(Path.Combine(SendToFolder, Common.ProductName & ".lnk"))
                     End If
                 Catch ex As Exception
 
@@ -173,11 +163,7 @@ Public Class Functions
     ''' Result at 0.
     ''' </summary>
     Private Shared Function Remove_Registry(ByVal CurrentInstall As InstallState) As InstallState
-        Dim eProgress As InstallState.eInstallProgress = InstallState.eInstallProgress.None
-        Dim eState As InstallState.eInstallState
-        Dim stringfile As String
-
-        eState = InstallState.eInstallState.None
+        Dim LogFile As String
 
         ' Reset so Result and LastError reflect only this call.
         CurrentInstall.Result = 0
@@ -188,26 +174,23 @@ Public Class Functions
             Registry.LocalMachine.DeleteSubKey("Software\GaltaLor Ltd\WinDIP Enterprise\Client")
 
         Catch ex As System.Security.SecurityException
-            stringfile = CurrentInstall.ServerPath + "Installation Faults.LOG"
-            File.AppendAllText(stringfile, "Unknown Error" + vbNewLine + ex.ToString + vbNewLine)
-            eState = InstallState.eInstallState.Fault
+            LogFile = CurrentInstall.ServerPath + "Installation Faults.LOG"
+            File.AppendAllText(LogFile, "Unknown Error" + vbNewLine + ex.ToString + vbNewLine)
             CurrentInstall.Result = -1
             CurrentInstall.LastError = ex
         Catch ex As System.UnauthorizedAccessException
-            stringfile = CurrentInstall.ServerPath + "Installation Faults.LOG"
-            File.AppendAllText(stringfile, "Unknown Error" + vbNewLine + ex.ToString + vbNewLine)
-            eState = InstallState.eInstallState.Fault
+            LogFile = CurrentInstall.ServerPath + "Installation Faults.LOG"
+            File.AppendAllText(LogFile, "Unknown Error" + vbNewLine + ex.ToString + vbNewLine)
             CurrentInstall.Result = -1
             CurrentInstall.LastError = ex
         Catch ex As System.IO.IOException
-            stringfile = CurrentInstall.ServerPath + "Installation Faults.LOG"
-            File.AppendAllText(stringfile, "Unknown Error" + vbNewLine + ex.ToString + vbNewLine)
-            eState = InstallState.eInstallState.Fault
+            LogFile = CurrentInstall.ServerPath + "Installation Faults.LOG"
+            File.AppendAllText(LogFile, "Unknown Error" + vbNewLine + ex.ToString + vbNewLine)
             CurrentInstall.Result = -1
             CurrentInstall.LastError = ex
         Catch ex As Exception
-            stringfile = CurrentInstall.ServerPath + "Installation Faults.LOG"
-            File.AppendAllText(stringfile, "Unknown Error" + vbNewLine + ex.ToString + vbNewLine)
+            LogFile = CurrentInstall.ServerPath + "Installation Faults.LOG"
+            File.AppendAllText(LogFile, "Unknown Error" + vbNewLine + ex.ToString + vbNewLine)
         End Try
         Return CurrentInstall
     End Function
