@@ -916,12 +916,12 @@ namespace Pegasus.DashboardsInterface
       StringBuilder SBOut = new StringBuilder(string.Empty);
       LinkOutDetails LinkOutDetails = new LinkOutDetails(DashboardItem);
       string Details = LinkOutDetails.Details();
-      int Index2 = 0;
+      int Index = 0;
       string Detail;
 
-      while ((Detail = Details.ExtractDetail(';', Index2++)) != string.Empty)
+      while ((Detail = Details.ExtractDetail(';', Index++)) != string.Empty)
         {
-        SBOut.Append((Index2 > 1 ? ";" : "") + Detail.ExtractDetail('[', 0));
+        SBOut.Append((Index > 1 ? ";" : "") + Detail.ExtractDetail('[', 0));
 
         if (Detail.ExtractDetail(',', 1) == "item")
           SBOut.Append('[' + GetDashboardItemLinkInList(Detail.ExtractDetail(',', 2)) + ']');
