@@ -77,16 +77,16 @@ namespace Pegasus.DashboardsInterface
         /// </summary>
         private bool HasSpuriousBrackets(string Clause)
         {
-            int Depth = 0;
+            int Index = 0;
             int Open = 0;
             int Close = 0;
-            for (; Depth < Clause.Length; Depth++)
+            for (; Index < Clause.Length; Index++)
             {
-                Close += Clause[Depth] == ')' ? 1 : 0;
-                Open += Clause[Depth] == '(' ? 1 : 0;
+                Close += Clause[Index] == ')' ? 1 : 0;
+                Open += Clause[Index] == '(' ? 1 : 0;
                 if (Close == Open) break;
             }
-            return Depth == Clause.Length - 1;
+            return Index == Clause.Length - 1;
         }
 
         private string RemoveClause(string Clause, string Item)
