@@ -8,13 +8,13 @@ namespace Pegasus.DashboardsInterface {
     /// <summary>
     /// Items are separated by ';' and fields within an item by ','.
     /// </summary>
-    const char Separator1 = ';', Separator2 = ',';
+    const char ItemSeparator = ';', FieldSeparator = ',';
     /// <summary>
     /// The leading ',' makes the string readable by LinkOut, whose first character names the
     /// separator; Index is not used.
     /// </summary>
     string GetLinkOutDetails(GridItem GridItem, int Index) {
-      return string.Format("{0}{1}{0}{2}{0}{3}{0}{4}{0}{5}{0}{6}", Separator2,
+      return string.Format("{0}{1}{0}{2}{0}{3}{0}{4}{0}{5}{0}{6}", FieldSeparator,
                                             GridItem.Label,
                                             GridItem.LinkType,
                                             LinkTarget(GridItem),
@@ -23,7 +23,7 @@ namespace Pegasus.DashboardsInterface {
                                             GridItem.LinkItemParam3Field.Proper());
     }
     string GetLinkOutDetails(ItemChart ItemChart) {
-      return string.Format("{0}{1}{0}{2}{0}{3}{0}{4}{0}{5}{0}{6}", Separator2,
+      return string.Format("{0}{1}{0}{2}{0}{3}{0}{4}{0}{5}{0}{6}", FieldSeparator,
                                             "Chart",
                                             ItemChart.LinkType,
                                             LinkTarget(ItemChart),
@@ -36,7 +36,7 @@ namespace Pegasus.DashboardsInterface {
     /// string constructor.
     /// </summary>
     string ItemDetails(string Details, int Item) {
-      string[] ItemList = Details.Split(Separator1);
+      string[] ItemList = Details.Split(ItemSeparator);
       return ItemList.GetUpperBound(0) < Item ? null : ItemList[Item].Trim();
     }
     /// <summary>
@@ -90,7 +90,7 @@ namespace Pegasus.DashboardsInterface {
     public LinkOutDetails(string Details) {
       int Index = 0;
       string Item;
-      while ((Item = ItemDetails(Details, Index++)) != null) Add(new LinkOut(Separator2 + Item));
+      while ((Item = ItemDetails(Details, Index++)) != null) Add(new LinkOut(FieldSeparator + Item));
     }
     /// <summary>
     /// Items are joined with ';' and no leading separator.
@@ -99,7 +99,7 @@ namespace Pegasus.DashboardsInterface {
       StringBuilder Details = new StringBuilder("");
       
       foreach(LinkOut Item in this) {
-        Details.Append(Details.Length == 0 ? "" : Separator1.ToString());
+        Details.Append(Details.Length == 0 ? "" : ItemSeparator.ToString());
         Details.Append(Item.Details());
       }
       
