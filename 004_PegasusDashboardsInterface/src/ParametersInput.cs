@@ -1,6 +1,0 @@
-using System.Data.OleDb;
-using System.Xml.Serialization;
-
-namespace Pegasus.DashboardsInterface
-{
-}
