@@ -210,16 +210,16 @@ namespace Pegasus.Stocktake
     /// </summary>
     public void Recalc()
     {
-      bool value1 = this.Counted1.QtyRaw != null && this.Counted1.QtyRaw == this.Counted2.QtyRaw;
-      bool value2 = this.Counted1.QtyRaw != null && this.Counted1.QtyRaw == this.Counted3.QtyRaw;
-      bool flag = this.Counted2.QtyRaw != null && this.Counted2.QtyRaw == this.Counted3.QtyRaw;
+      bool counts1And2Agree = this.Counted1.QtyRaw != null && this.Counted1.QtyRaw == this.Counted2.QtyRaw;
+      bool counts1And3Agree = this.Counted1.QtyRaw != null && this.Counted1.QtyRaw == this.Counted3.QtyRaw;
+      bool counts2And3Agree = this.Counted2.QtyRaw != null && this.Counted2.QtyRaw == this.Counted3.QtyRaw;
 
       // Reset first so that a line which no longer has two agreeing counts loses its earlier
       // suggestion.
       this.AutoChoice = null;
-      if (value1 || value2)
+      if (counts1And2Agree || counts1And3Agree)
         this.AutoChoice = new CQty(this.Counted1.QtyRaw, this.Counted1.Factor, this.Counted1.DPs);
-      if (flag)
+      if (counts2And3Agree)
         this.AutoChoice = new CQty(this.Counted2.QtyRaw, this.Counted2.Factor, this.Counted2.DPs);
 
       this.StatusExpected = this.AutoChoice == null || this.AutoChoice.QtyRaw != this.Expected.QtyRaw ? "D" : string.Empty;
@@ -239,13 +239,13 @@ namespace Pegasus.Stocktake
       this.VisibleComment3 = this.BoolToCollapsable(this.Comment3 != string.Empty);
     }
 
-    private object BoolToVisibility(bool flag)
+    private object BoolToVisibility(bool visible)
     {
-      return flag ? (object)Visibility.Visible : (object)Visibility.Hidden;
+      return visible ? Visibility.Visible : Visibility.Hidden;
     }
-    private object BoolToCollapsable(bool flag)
+    private object BoolToCollapsable(bool visible)
     {
-      return flag ? (object)Visibility.Visible : (object)Visibility.Collapsed;
+      return visible ? Visibility.Visible : Visibility.Collapsed;
     }
   }
 }
