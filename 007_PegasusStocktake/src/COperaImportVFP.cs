@@ -68,14 +68,14 @@ namespace Pegasus.Stocktake
         {
             // The warehouse code is padded to at least four characters. Longer codes are passed
             // unchanged, and the audit line shows the unpadded value.
-            string warehouse20 = warehouse.PadRight(4);
+            string paddedWarehouse = warehouse.PadRight(4);
             bool ans = false;
 
             try
             {
                 // The COM method takes every argument by reference as an object, so each value is
                 // boxed into a local first.
-                object warehouseArg = warehouse20;
+                object warehouseArg = paddedWarehouse;
                 object userArg = user;
                 // The date goes as a day/month/year string, for example 05/03/2024 for 5 March
                 // 2024.
@@ -86,7 +86,7 @@ namespace Pegasus.Stocktake
                 ans = importer.Setup(ref warehouseArg, ref userArg, ref whenArg, ref companyArg, ref switchesArg, ref headerArg);
                 if (SAudit.MustAudit("ImporterDiagnostics"))
                 {
-                    SAudit.AddAuditLine(new CAuditLine("ImpD", $"(V) System: {switches}, Company: {company}, Warehouse: {warehouse}") { Internal = $"importer.Setup(\"{warehouse20}\", \"{user}\", \"{when.ToString("dd/MM/yyyy")}\", \"{company}\", \"{switches}\", {SGlobals.ActiveHeader});" });
+                    SAudit.AddAuditLine(new CAuditLine("ImpD", $"(V) System: {switches}, Company: {company}, Warehouse: {warehouse}") { Internal = $"importer.Setup(\"{paddedWarehouse}\", \"{user}\", \"{when.ToString("dd/MM/yyyy")}\", \"{company}\", \"{switches}\", {SGlobals.ActiveHeader});" });
                 }
 
                 if (SAudit.MustAudit("Writebacks") && !ans)
@@ -120,19 +120,18 @@ namespace Pegasus.Stocktake
             string reference = SHeaders.GetHeader(SGlobals.ActiveHeader).Description;
             // The traceable code is padded to 32 characters and the item to 16. Longer values are
             // not truncated.
-            string stockRef20 = traceableCode.PadRight(32);
+            string paddedTraceable = traceableCode.PadRight(32);
             // The cast drops any fraction toward zero, so 2.9 is sent as 2 and -1.5 as -1. A value
             // outside the int range gives an undefined result in an unchecked context.
-            int quantity0 = (int)quantity;
-            object splitNumber0 = splitNumber;
-            string stockRef30 = item.PadRight(16);
-            object itemArg = stockRef30;
-            object quantityArg = quantity0;
+            int wholeQuantity = (int)quantity;
+            string paddedItem = item.PadRight(16);
+            object itemArg = paddedItem;
+            object quantityArg = wholeQuantity;
             object dateArg = dateString;
             object timeArg = timeString;
             object referenceArg = reference;
-            object traceableArg = stockRef20;
-            object splitArg = splitNumber0;
+            object traceableArg = paddedTraceable;
+            object splitArg = splitNumber;
             object orderArg = order;
             object accountArg = account;
             object locationArg = location;
@@ -144,7 +143,7 @@ namespace Pegasus.Stocktake
 
             if (SAudit.MustAudit("ImporterDiagnostics"))
             {
-                SAudit.AddAuditLine(new CAuditLine("ImpD", $"(V) Item: {stockRef30.Trim()}, Batch/Serial: {(stockRef20.Trim() == string.Empty ? "n/a" : stockRef20.Trim())}, Quantity: {quantity0}") { Internal = $"importer.AddToUpdateFile(\"{stockRef30}\", {quantity0}, \"{dateString}\", \"{timeString}\", \"{reference}\", \"{stockRef20}\", {splitNumber0}, \"\", \"\", \"{location}\", {forced}, {costBasis});" });
+                SAudit.AddAuditLine(new CAuditLine("ImpD", $"(V) Item: {paddedItem.Trim()}, Batch/Serial: {(paddedTraceable.Trim() == string.Empty ? "n/a" : paddedTraceable.Trim())}, Quantity: {wholeQuantity}") { Internal = $"importer.AddToUpdateFile(\"{paddedItem}\", {wholeQuantity}, \"{dateString}\", \"{timeString}\", \"{reference}\", \"{paddedTraceable}\", {splitNumber}, \"\", \"\", \"{location}\", {forced}, {costBasis});" });
             }
 
             return true;
