@@ -26,10 +26,10 @@ namespace Pegasus.Stocktake
 		internal void SetWorksheetID(int worksheetID)
 		{
 			internalWorksheetID = worksheetID;
-			CWorksheet wpr = SWorksheets.GetWorksheet(worksheetID);
-			subID = wpr.Sub;
-			WorksheetID = wpr.SubText;
-			Operative = wpr.Operative;
+			CWorksheet worksheet = SWorksheets.GetWorksheet(worksheetID);
+			subID = worksheet.Sub;
+			WorksheetID = worksheet.SubText;
+			Operative = worksheet.Operative;
 			SSummaries.LoadSummariesForHeader(SWorksheets.GetWorksheet(worksheetID).Header);
 			SummaryItems = SSummaries.GetSummaries();
 			DataEntryItems = SDetails.GetDetailsOnWorksheet(subID);
@@ -102,7 +102,7 @@ namespace Pegasus.Stocktake
 		{
 			bool update = false;
 			bool qtyCounted = false;
-			CWorksheet wrheet = null;
+			CWorksheet worksheet = null;
 			foreach (CDetail detail in DataEntryItems.FindAll(x => !x.Dropped))
 			{
 				decimal? dCounted = detail.Counted;
@@ -129,8 +129,8 @@ namespace Pegasus.Stocktake
 						if (smmry.SubID3 == subID)
 							smmry.Operative3 = Operative;
 						update = true;
-						wrheet = SWorksheets.GetWorksheet(internalWorksheetID);
-						wrheet.Operative = Operative;
+						worksheet = SWorksheets.GetWorksheet(internalWorksheetID);
+						worksheet.Operative = Operative;
 						// Every detail on this summary that shares the traceable ID loses its
 						// acceptance and status, so a changed count forces the line to be accepted
 						// again.
@@ -161,10 +161,10 @@ namespace Pegasus.Stocktake
 					}
 				}
 			}
-			// wrheet is only assigned inside the same branch that sets update, so it is never null
+			// worksheet is only assigned inside the same branch that sets update, so it is never null
 			// when this runs.
 			if (update)
-				SWorksheets.RecalcAndUpdateWorksheets(wrheet);
+				SWorksheets.RecalcAndUpdateWorksheets(worksheet);
 			SUtilities.Broadcast(this, "This¬Close");
 		}
 
