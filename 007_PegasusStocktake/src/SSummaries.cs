@@ -555,7 +555,7 @@ namespace Pegasus.Stocktake
 
                             // Answer 0 is taken as yes. The audit group ID is then returned so the
                             // caller can open that log; otherwise the result stays 0.
-                            if (SStandardDialogs.MessageBoxYesNo("Pegasus Stocktake", actionString, 0) == 0)
+                            if (SStandardDialogs.MessageBoxYesNo("Pegasus Stocktake", actionString, SConstants.ePegMessageBoxDefault.First) == 0)
                             {
                                 result = auditGID;
                             }

@@ -42,7 +42,7 @@ namespace Pegasus.Stocktake
             {
                 ok = true;
             }
-            else if (SStandardDialogs.MessageBoxYesNo("Pegasus Stocktake", $"Database '{Database}' does not exist on '{Server}'.\n\nDo you want to create it?", 0) == 0)
+            else if (SStandardDialogs.MessageBoxYesNo("Pegasus Stocktake", $"Database '{Database}' does not exist on '{Server}'.\n\nDo you want to create it?", SConstants.ePegMessageBoxDefault.First) == 0)
             {
                 try
                 {

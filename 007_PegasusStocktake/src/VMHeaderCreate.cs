@@ -234,7 +234,7 @@ namespace Pegasus.Stocktake
 			{
 				// Asks for confirmation only if items have been picked. A result of 0 is treated
 				// as confirming the exit.
-				if (SStandardDialogs.MessageBoxYesNo("Confirm cancel", "Are you sure you want to cancel\nthe creation of a new Stocktake?", 1) == 0)
+				if (SStandardDialogs.MessageBoxYesNo("Confirm cancel", "Are you sure you want to cancel\nthe creation of a new Stocktake?", SConstants.ePegMessageBoxDefault.Second) == 0)
 					SUtilities.Broadcast(this, "This¬Close");
 			}
 			else

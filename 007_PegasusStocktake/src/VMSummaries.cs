@@ -358,7 +358,7 @@ namespace Pegasus.Stocktake
         private void DoDelete()
         {
             // A return of 0 is taken as "Yes".
-            if (SStandardDialogs.MessageBoxYesNo("Confirm deletion", "This will delete the selected stock item(s) from the Stocktake.\nAre you sure?", 1) == 0)
+            if (SStandardDialogs.MessageBoxYesNo("Confirm deletion", "This will delete the selected stock item(s) from the Stocktake.\nAre you sure?", SConstants.ePegMessageBoxDefault.Second) == 0)
             {
                 List<CSummary> useSummaryList = SummaryList.FindAll(x => x.GridSelect && !x.Finished);
                 if (!SSummaries.ReleaseSummaries(useSummaryList, true))
@@ -438,7 +438,7 @@ namespace Pegasus.Stocktake
 
         private void DoWriteBack()
         {
-            if (SStandardDialogs.MessageBoxYesNo("Confirm Update Opera 3", "This will update Opera 3 with these counts.\nAre you sure?", 1) == 0)
+            if (SStandardDialogs.MessageBoxYesNo("Confirm Update Opera 3", "This will update Opera 3 with these counts.\nAre you sure?", SConstants.ePegMessageBoxDefault.Second) == 0)
             {
                 // Details for the active header are loaded before posting.
                 SDetails.LoadDetailsForHeader(SGlobals.ActiveHeader);
