@@ -45,7 +45,7 @@ namespace Pegasus.SchedulerInterface
 		/// </summary>
 		internal static void ClearError()
 		{
-			SetError(0, string.Empty);
+			SetError(ErrorCode.NoError, string.Empty);
 		}
 		internal static void SetError(ErrorCode errCode, string errText) => SetError((int)errCode, errText);
 
