@@ -121,9 +121,9 @@ namespace Pegasus.SchedulerInterface
             // Round to whole minutes so the small gap between the two clock reads does not skew the offset
             TimeSpan timeZoneDiff = TimeSpan.FromMinutes(Math.Round((DateTime.Now - DateTime.UtcNow).TotalMinutes));
             string tz = "UTC" + (timeZoneDiff.TotalMinutes >= 0 ? "+" : "-") +
-                        string.Format(Math.Abs(timeZoneDiff.Hours).ToString("D2"), Array.Empty<object>()) +
+                        Math.Abs(timeZoneDiff.Hours).ToString("D2") +
                         ":" +
-                        string.Format(Math.Abs(timeZoneDiff.Minutes).ToString("D2"), Array.Empty<object>());
+                        Math.Abs(timeZoneDiff.Minutes).ToString("D2");
 
             if (!Regex.IsMatch(tz, @"^UTC[+-]\d{2}:\d{2}$"))
                 tz = "UTC+00:00";
