@@ -35,13 +35,10 @@ namespace Pegasus.SchedulerInterface
 
                 Func<object> lambdaFunc = () =>
                 {
-                    var proxy = cnx.Proxy;
-                    return proxy.RunCommand(commandName, _namedStringsParams);
+                    return cnx.Proxy.RunCommand(commandName, _namedStringsParams);
                 };
 
-                var res = cnx.SendCommand(lambdaFunc);
-
-                _result = res as Scheduler.SimpleMessage;
+                _result = cnx.SendCommand(lambdaFunc) as Scheduler.SimpleMessage;
             }
             catch (Exception e)
             {
