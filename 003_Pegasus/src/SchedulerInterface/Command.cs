@@ -153,18 +153,18 @@ namespace Pegasus.SchedulerInterface
 
             #region Screen Size in the format width=1920&height=1080&scaling-factor=100&colour-depth=32
 
-            string list = string.Empty;
+            string listScreens = string.Empty;
 
             foreach (var screen in System.Windows.Forms.Screen.AllScreens)
             {
-                list += (list == string.Empty ? string.Empty : ",") +
+                listScreens += (listScreens == string.Empty ? string.Empty : ",") +
                         "width=" + PercentEncode(screen.Bounds.Size.Width.ToString()) +
                         "&height=" + PercentEncode(screen.Bounds.Size.Height.ToString()) +
                         "&scaling-factor=" + PercentEncode(screen.GetFactor().ToString()) +
                         "&colour-depth=" + PercentEncode(screen.BitsPerPixel.ToString());
             }
 
-            AddNamedParam("Override.AFH.Gov-Client-Screens", list);
+            AddNamedParam("Override.AFH.Gov-Client-Screens", listScreens);
 
             #endregion
 
