@@ -14,7 +14,7 @@ Public Class Form1
     ''' Used only to build the messages that name the product.
     ''' </summary>
     Private AppName As String = "Pegasus Document Management"
-    Private SelectedItem As ListViewItem
+    Private ItemUnderPointer As ListViewItem
     ''' <summary>
     ''' Shared by every check, and each failure overwrites it. Only the last value assigned during a
     ''' run survives, and that value is passed to frmIssue whichever failed row is clicked.
@@ -208,14 +208,14 @@ Public Class Form1
 
     ''' <summary>
     ''' The hand cursor is set only while the pointer was last over a row with a blue result, so
-    ''' only failed rows open the dialog. SelectedItem comes from the last MouseMove, not from the
+    ''' only failed rows open the dialog. ItemUnderPointer comes from the last MouseMove, not from the
     ''' list's selection.
     ''' </summary>
     Private Sub lstChecks_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles lstChecks.Click
         If Me.Cursor = Cursors.Hand Then
-            If SelectedItem Is Nothing = False Then
+            If ItemUnderPointer Is Nothing = False Then
                 Dim f As New frmIssue
-                f.Issue = SelectedItem.Tag
+                f.Issue = ItemUnderPointer.Tag
                 f.IssueNo = IssueNo
                 f.ShowDialog()
             End If
@@ -224,9 +224,9 @@ Public Class Form1
 
     Private Sub lstChecks_MouseMove(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles lstChecks.MouseMove
         ' GetItemAt returns Nothing over empty space below the rows.
-        SelectedItem = Me.lstChecks.GetItemAt(e.X, e.Y)
-        If SelectedItem Is Nothing = False Then
-            If SelectedItem.SubItems(1).ForeColor = Color.Blue Then
+        ItemUnderPointer = Me.lstChecks.GetItemAt(e.X, e.Y)
+        If ItemUnderPointer Is Nothing = False Then
+            If ItemUnderPointer.SubItems(1).ForeColor = Color.Blue Then
                 Me.Cursor = Cursors.Hand
             Else
                 Me.Cursor = Cursors.Default
