@@ -1241,9 +1241,9 @@ Repeat:
 
         Dim RuntimePath32 As String
         Dim RuntimePath64 As String
-        Dim SourceFolder As String = ""
-        Dim Machine As DM_Install.ROOT.CIMV2.LogicalDisk
-        Dim Machines As DM_Install.ROOT.CIMV2.LogicalDisk.LogicalDiskCollection
+        Dim ServerName As String = ""
+        Dim Disk As DM_Install.ROOT.CIMV2.LogicalDisk
+        Dim Disks As DM_Install.ROOT.CIMV2.LogicalDisk.LogicalDiskCollection
         Dim Proot As String
         Dim IBS As Integer
 
@@ -1259,28 +1259,28 @@ Repeat:
                 ' FILES01.
                 IBS = Proot.IndexOf("\", 2)
                 If IBS > -1 Then
-                    SourceFolder = Proot.Substring(2, IBS - 2)
+                    ServerName = Proot.Substring(2, IBS - 2)
                 Else
-                    SourceFolder = Proot.Substring(2).Trim
+                    ServerName = Proot.Substring(2).Trim
                 End If
             Else
                 Proot = System.IO.Path.GetPathRoot(Proot)
-                Machines = DM_Install.ROOT.CIMV2.LogicalDisk.GetInstances
-                For Each Machine In Machines
+                Disks = DM_Install.ROOT.CIMV2.LogicalDisk.GetInstances
+                For Each Disk In Disks
                     ' The drive letter ("C:") is matched against the WMI LogicalDisk device IDs. A
                     ' local disk means this machine. A mapped drive gives the server from its
-                    ' provider name, such as "\\FILES01\DM". Other drive types leave SourceFolder
+                    ' provider name, such as "\\FILES01\DM". Other drive types leave ServerName
                     ' empty.
-                    If Machine.DeviceID.ToUpper = Proot.Substring(0, 2).ToUpper Then
-                        If Machine.DriveType = DM_Install.ROOT.CIMV2.LogicalDisk.DriveTypeValues.Local_Disk Then
-                            SourceFolder = My.Computer.Name
+                    If Disk.DeviceID.ToUpper = Proot.Substring(0, 2).ToUpper Then
+                        If Disk.DriveType = DM_Install.ROOT.CIMV2.LogicalDisk.DriveTypeValues.Local_Disk Then
+                            ServerName = My.Computer.Name
                         End If
-                        If Machine.DriveType = DM_Install.ROOT.CIMV2.LogicalDisk.DriveTypeValues.Network_Drive Then
-                            IBS = Machine.ProviderName.IndexOf("\", 2)
+                        If Disk.DriveType = DM_Install.ROOT.CIMV2.LogicalDisk.DriveTypeValues.Network_Drive Then
+                            IBS = Disk.ProviderName.IndexOf("\", 2)
                             If IBS > -1 Then
-                                SourceFolder = Machine.ProviderName.Substring(2, IBS - 2)
+                                ServerName = Disk.ProviderName.Substring(2, IBS - 2)
                             Else
-                                SourceFolder = Machine.ProviderName.Substring(2).Trim
+                                ServerName = Disk.ProviderName.Substring(2).Trim
                             End If
                         End If
                         Exit For
@@ -1290,15 +1290,15 @@ Repeat:
         End If
 
         Try
-            If SourceFolder <> "" Then
+            If ServerName <> "" Then
                 ' The code group is removed first so adding it again does not make a duplicate.
                 ' Both the 32-bit and 64-bit runtimes are set because each keeps its own policy.
                 ' Where one runtime's caspol is absent, those calls fail silently. -q suppresses
                 ' the confirmation prompt.
                 RunInstaller(RuntimePath32 & "caspol", "-q -m -rg WinDIP_DM")
                 RunInstaller(RuntimePath64 & "caspol", "-q -m -rg WinDIP_DM")
-                RunInstaller(RuntimePath32 & "caspol", ("-q -m -ag 1 -url \\#servername#\* FullTrust -exclusive on -levelfinal on -n WinDIP_DM -d " & Chr(34) & "WinDIP Enterprise" & Chr(34)).Replace("#servername#", SourceFolder))
-                RunInstaller(RuntimePath64 & "caspol", ("-q -m -ag 1 -url \\#servername#\* FullTrust -exclusive on -levelfinal on -n WinDIP_DM -d " & Chr(34) & "WinDIP Enterprise" & Chr(34)).Replace("#servername#", SourceFolder))
+                RunInstaller(RuntimePath32 & "caspol", ("-q -m -ag 1 -url \\#servername#\* FullTrust -exclusive on -levelfinal on -n WinDIP_DM -d " & Chr(34) & "WinDIP Enterprise" & Chr(34)).Replace("#servername#", ServerName))
+                RunInstaller(RuntimePath64 & "caspol", ("-q -m -ag 1 -url \\#servername#\* FullTrust -exclusive on -levelfinal on -n WinDIP_DM -d " & Chr(34) & "WinDIP Enterprise" & Chr(34)).Replace("#servername#", ServerName))
             End If
         Catch ex As Exception
         End Try
@@ -1313,8 +1313,8 @@ Repeat:
 
         Dim CurrentInstall As New InstallState
         Dim SourceFolder As String = ""
-        Dim Machines As DM_Install.ROOT.CIMV2.LogicalDisk.LogicalDiskCollection
-        Dim Machine As DM_Install.ROOT.CIMV2.LogicalDisk
+        Dim Disks As DM_Install.ROOT.CIMV2.LogicalDisk.LogicalDiskCollection
+        Dim Disk As DM_Install.ROOT.CIMV2.LogicalDisk
         Dim Proot As String
 
         ' InstallType is fixed to PDM here, which selects the PDM branches throughout.
@@ -1340,18 +1340,18 @@ Repeat:
             Else
                 Proot = System.IO.Path.GetPathRoot(CurrentInstall.ServerPath)
                 Proot = Proot.Substring(0, 2)
-                Machines = DM_Install.ROOT.CIMV2.LogicalDisk.GetInstances
-                For Each Machine In Machines
-                    If Machine.DeviceID.ToUpper = Proot.ToUpper Then
-                        If Machine.DriveType = DM_Install.ROOT.CIMV2.LogicalDisk.DriveTypeValues.Network_Drive Then
-                            CurrentInstall.NetworkServerPath = CurrentInstall.ServerPath.Replace(Proot, Machine.ProviderName)
+                Disks = DM_Install.ROOT.CIMV2.LogicalDisk.GetInstances
+                For Each Disk In Disks
+                    If Disk.DeviceID.ToUpper = Proot.ToUpper Then
+                        If Disk.DriveType = DM_Install.ROOT.CIMV2.LogicalDisk.DriveTypeValues.Network_Drive Then
+                            CurrentInstall.NetworkServerPath = CurrentInstall.ServerPath.Replace(Proot, Disk.ProviderName)
                         Else
                             CurrentInstall.NetworkServerPath = CurrentInstall.ServerPath
                         End If
                         Exit For
                     End If
                 Next
-                Machines = Nothing
+                Disks = Nothing
             End If
         End If
         If CurrentInstall.ServerPath.EndsWith("\") = False Then CurrentInstall.ServerPath &= "\"
