@@ -1193,13 +1193,13 @@ Repeat:
         Return CurrentInstall
     End Function
 
-    Private Shared Function RunInstaller(ByVal PathToMSIFile As String, ByVal Arguments As String) As String
+    Private Shared Function RunInstaller(ByVal ProgramPath As String, ByVal Arguments As String) As String
         Try
             Dim ProcessDetails As ProcessStartInfo = New ProcessStartInfo
             Dim InstallerProcess As Process = Nothing
 
             ProcessDetails = New ProcessStartInfo
-            ProcessDetails.FileName = PathToMSIFile
+            ProcessDetails.FileName = ProgramPath
             ProcessDetails.Arguments = Arguments
             ProcessDetails.CreateNoWindow = True
 

@@ -118,13 +118,13 @@ Public Class Functions
     ''' Starts a hidden process and blocks until it exits. Always returns "" and ignores the exit
     ''' code.
     ''' </summary>
-    Private Shared Function RunInstaller(ByVal PathToMSIFile As String, ByVal Arguments As String) As String
+    Private Shared Function RunInstaller(ByVal ProgramPath As String, ByVal Arguments As String) As String
         Dim pInfo As New ProcessStartInfo
         Dim pInstaller As System.Diagnostics.Process = Nothing
 
         pInfo = New ProcessStartInfo
 
-        pInfo.FileName = PathToMSIFile
+        pInfo.FileName = ProgramPath
         pInfo.Arguments = Arguments
         pInfo.CreateNoWindow = True
         pInfo.WorkingDirectory = System.IO.Path.GetTempPath
