@@ -96,13 +96,13 @@ Public Class InformationLoader
         sHeader += DSI.Documents.GetPageData
         sHeader += "#IMAGEDATA"
 
-        Dim iTemp As Integer = System.Text.Encoding.UTF8.GetBytes(sHeader).Length
-        sHeader = sHeader.Replace("%HEADERLENGTH%", iTemp.ToString.PadLeft(14, "0"c))
-        Dim hlenght As Integer = iTemp
+        Dim iHeaderLength As Integer = System.Text.Encoding.UTF8.GetBytes(sHeader).Length
+        sHeader = sHeader.Replace("%HEADERLENGTH%", iHeaderLength.ToString.PadLeft(14, "0"c))
+        Dim iImageStart As Integer = iHeaderLength
         For Each item As File In DSI.Documents.Items
-            sHeader = sHeader.Replace("%IPAGEST" + item.Index.ToString.PadLeft(10, "0"c) + "%", hlenght.ToString.PadLeft(19, "0"c))
+            sHeader = sHeader.Replace("%IPAGEST" + item.Index.ToString.PadLeft(10, "0"c) + "%", iImageStart.ToString.PadLeft(19, "0"c))
             sHeader = sHeader.Replace("%IPAGEND" + item.Index.ToString.PadLeft(10, "0"c) + "%", item.Data.Length.ToString.PadLeft(19, "0"c))
-            hlenght += item.Data.Length
+            iImageStart += item.Data.Length
         Next
 
         Dim frsServer As New FileStream(mFilename, FileMode.Create)
@@ -123,10 +123,10 @@ Public Class InformationLoader
     End Function
 
     Public Function AddDocument(ByVal Filename As String) As File
-        Dim temp As File = Nothing
+        Dim NewDocument As File = Nothing
         Dim frsServer As FileStream = Nothing
         If IO.File.Exists(Filename) Then
-            temp = New File
+            NewDocument = New File
             Dim dTemp As Date = Now
             While DateDiff(DateInterval.Second, dTemp, Now) < 11
                 Try
@@ -138,30 +138,30 @@ Public Class InformationLoader
             End While
             If frsServer Is Nothing Then Return Nothing
             Dim brServer As New BinaryReader(frsServer)
-            temp.Data = brServer.ReadBytes(frsServer.Length)
-            temp.Encryption = "Simple"
-            temp.Index = DSI.Documents.Items.Count + 1
-            temp.Properties.Add(New DocumentProperty("Filename", Path.GetFileName(Filename)))
-            DSI.Documents.Items.Add(temp)
+            NewDocument.Data = brServer.ReadBytes(frsServer.Length)
+            NewDocument.Encryption = "Simple"
+            NewDocument.Index = DSI.Documents.Items.Count + 1
+            NewDocument.Properties.Add(New DocumentProperty("Filename", Path.GetFileName(Filename)))
+            DSI.Documents.Items.Add(NewDocument)
             brServer.Close()
             frsServer.Close()
-            DSI.mDocumentCount = temp.Index
-            RaiseEvent DocumentLoaded(temp.Index)
+            DSI.mDocumentCount = NewDocument.Index
+            RaiseEvent DocumentLoaded(NewDocument.Index)
         End If
-        Return temp
+        Return NewDocument
     End Function
 
     Public Function AddDocument(ByVal FileData() As Byte, ByVal Filename As String) As File
-        Dim temp As File = Nothing
-        temp = New File
-        temp.Data = FileData
-        temp.Encryption = "Simple"
-        temp.Index = DSI.Documents.Items.Count + 1
-        temp.Properties.Add(New DocumentProperty("Filename", Path.GetFileName(Filename)))
-        DSI.Documents.Items.Add(temp)
-        DSI.mDocumentCount = temp.Index
-        RaiseEvent DocumentLoaded(temp.Index)
-        Return temp
+        Dim NewDocument As File = Nothing
+        NewDocument = New File
+        NewDocument.Data = FileData
+        NewDocument.Encryption = "Simple"
+        NewDocument.Index = DSI.Documents.Items.Count + 1
+        NewDocument.Properties.Add(New DocumentProperty("Filename", Path.GetFileName(Filename)))
+        DSI.Documents.Items.Add(NewDocument)
+        DSI.mDocumentCount = NewDocument.Index
+        RaiseEvent DocumentLoaded(NewDocument.Index)
+        Return NewDocument
     End Function
 
 #Region "Loading"

@@ -773,11 +773,11 @@ Repeat:
         FieldData = FieldData.Replace(" , ", "|") 'This is around a bug on field names that are described with the word MODIFIES(CONTRACT)  nvarchar (50)     NULL,
         Dim StatementBits As String() = Nothing
 
-        Dim TEMP As String()
+        Dim Fields As String()
         Dim x As Integer
 
         If FieldData.Trim.EndsWith(" )") = True Then FieldData = FieldData.Substring(0, FieldData.Length - 2)
-        TEMP = FieldData.Split("|"c)
+        Fields = FieldData.Split("|"c)
         If StatementBits Is Nothing Then
             ReDim StatementBits(0)
         Else
@@ -788,11 +788,11 @@ Repeat:
         ' doubled because the batch is passed inside an N'...' literal.
         StatementBits(StatementBits.Length - 1) = "IF NOT EXISTS (SELECT name FROM sysobjects WHERE id=object_id(N'" & TableName & "')) EXECUTE sp_executesql N'" & Statement.Replace("'", "''") & "'"
 
-        For x = 0 To TEMP.Length - 1
+        For x = 0 To Fields.Length - 1
             ' The column name is the text between the first "[" and the first "]" of the piece. A
             ' piece without brackets makes Substring throw, which ends the whole script run in the
             ' caller's Catch.
-            FieldName = TEMP(x).Substring(TEMP(x).IndexOf("[") + 1, TEMP(x).IndexOf("]") - (TEMP(x).IndexOf("[") + 1))
+            FieldName = Fields(x).Substring(Fields(x).IndexOf("[") + 1, Fields(x).IndexOf("]") - (Fields(x).IndexOf("[") + 1))
             If StatementBits Is Nothing Then
                 ReDim StatementBits(0)
             Else
@@ -801,8 +801,8 @@ Repeat:
 
             ' ALTER COLUMN cannot add an identity property, so it is stripped from both branches.
             ' A column is an identity only when the first statement creates the whole table.
-            TEMP(x) = TEMP(x).Replace("IDENTITY (1, 1)", "")
-            StatementBits(StatementBits.Length - 1) = "IF EXISTS (SELECT name FROM syscolumns WHERE id=object_id(N'" & TableName & "') AND name='" & FieldName & "') EXECUTE sp_executesql N'" & ("ALTER TABLE " & TableName & " ALTER COLUMN " & TEMP(x)).Replace("'", "''") & "' ELSE EXECUTE sp_executesql N'" & ("ALTER TABLE " & TableName & " ADD " & TEMP(x)).Replace("'", "''") & "'"
+            Fields(x) = Fields(x).Replace("IDENTITY (1, 1)", "")
+            StatementBits(StatementBits.Length - 1) = "IF EXISTS (SELECT name FROM syscolumns WHERE id=object_id(N'" & TableName & "') AND name='" & FieldName & "') EXECUTE sp_executesql N'" & ("ALTER TABLE " & TableName & " ALTER COLUMN " & Fields(x)).Replace("'", "''") & "' ELSE EXECUTE sp_executesql N'" & ("ALTER TABLE " & TableName & " ADD " & Fields(x)).Replace("'", "''") & "'"
         Next
 
         Return StatementBits
@@ -928,7 +928,7 @@ Repeat:
     End Function
 
     Private Shared Function AddShares(ByVal CurrentInstall As InstallState) As InstallState
-        Dim x As String
+        Dim ShareFolder As String
 
         CurrentInstall.Result = InstallState.eResult.Success
         CurrentInstall.LastError = Nothing
@@ -940,11 +940,11 @@ Repeat:
             If CurrentInstall.ServerPath.ToUpper = CurrentInstall.NetworkServerPath.ToUpper Then
                 ' ServerPath always ends in "\" (Install_Server adds it), so the last character is
                 ' dropped to name the folder itself.
-                x = CurrentInstall.ServerPath.Substring(0, CurrentInstall.ServerPath.Length - 1)
+                ShareFolder = CurrentInstall.ServerPath.Substring(0, CurrentInstall.ServerPath.Length - 1)
                 If CurrentInstall.InstallType = "PDM" Then
-                    RunInstaller("net", "share " & Chr(34) & "Document Management" & Chr(34) & "=" & Chr(34) & x & Chr(34) & " /unlimited /cache:none")
+                    RunInstaller("net", "share " & Chr(34) & "Document Management" & Chr(34) & "=" & Chr(34) & ShareFolder & Chr(34) & " /unlimited /cache:none")
                 Else
-                    RunInstaller("net", "share " & Chr(34) & "WinDIP Enterprise" & Chr(34) & "=" & Chr(34) & x & Chr(34) & " /unlimited /cache:none")
+                    RunInstaller("net", "share " & Chr(34) & "WinDIP Enterprise" & Chr(34) & "=" & Chr(34) & ShareFolder & Chr(34) & " /unlimited /cache:none")
                 End If
             End If
 
@@ -1145,25 +1145,25 @@ Repeat:
     Private Shared Function GetDirectories(ByVal Folder As String) As String()
         Dim Result As String() = Nothing
         Dim SubFolder As String
-        Dim TEMP As String()
+        Dim Folders As String()
         Dim x As Integer
 
         x = 0
 
-        TEMP = System.IO.Directory.GetDirectories(Folder)
+        Folders = System.IO.Directory.GetDirectories(Folder)
 
         ' With no subfolders this gives an empty array (upper bound -1), which the caller's Length
         ' test relies on.
-        ReDim Preserve Result(TEMP.Length - 1)
-        TEMP.CopyTo(Result, x)
+        ReDim Preserve Result(Folders.Length - 1)
+        Folders.CopyTo(Result, x)
         ' x is always the next free slot, so each child's list is copied onto the end.
         x = Result.Length
 
-        For Each SubFolder In TEMP
-            TEMP = GetDirectories(SubFolder)
-            If TEMP.Length > 0 Then
-                ReDim Preserve Result(Result.Length - 1 + TEMP.Length)
-                TEMP.CopyTo(Result, x)
+        For Each SubFolder In Folders
+            Folders = GetDirectories(SubFolder)
+            If Folders.Length > 0 Then
+                ReDim Preserve Result(Result.Length - 1 + Folders.Length)
+                Folders.CopyTo(Result, x)
                 x = Result.Length
             End If
         Next
@@ -1584,7 +1584,7 @@ Repeat:
 
     Private Shared Function Extract_New_Files(ByVal CurrentInstall As InstallState) As InstallState
         'Find the service pack file in the source folder and extract its contents into the Service Pack folder
-        Dim Folder As String = ""
+        Dim ServicePackFile As String = ""
 
         CurrentInstall.Result = InstallState.eResult.Success
         CurrentInstall.LastError = Nothing
@@ -1592,7 +1592,7 @@ Repeat:
         Try
             ' Takes the first *.SP file in SourcePath. With none, indexing throws and the step
             ' fails.
-            Folder = System.IO.Directory.GetFiles(CurrentInstall.SourcePath, "*.SP")(0)
+            ServicePackFile = System.IO.Directory.GetFiles(CurrentInstall.SourcePath, "*.SP")(0)
         Catch ex As Exception
             System.IO.File.AppendAllText(CurrentInstall.ServerPath & "Installation Faults.LOG", "Unknown Error" & vbCrLf & ex.ToString & vbCrLf)
 
@@ -1621,10 +1621,10 @@ Repeat:
                 Dim FileName As String
                 Dim FS As System.IO.FileStream
                 Dim BS As System.IO.BufferedStream
-                Dim BR As System.IO.BinaryWriter
+                Dim BW As System.IO.BinaryWriter
 
                 DSI = New DocumentSecurity.InformationLoader
-                DSI.Filename = Folder
+                DSI.Filename = ServicePackFile
                 DSI.Load("")
 
                 For Each DI In DSI.DocumentSecurityInformation.Documents.Items
@@ -1657,9 +1657,9 @@ Repeat:
                     If FileName <> "" Then
                         FS = New System.IO.FileStream(FileName, IO.FileMode.Create, IO.FileAccess.Write)
                         BS = New System.IO.BufferedStream(FS)
-                        BR = New System.IO.BinaryWriter(BS)
-                        BR.Write(DI.Data)
-                        BR.Close()
+                        BW = New System.IO.BinaryWriter(BS)
+                        BW.Write(DI.Data)
+                        BW.Close()
                         BS.Close()
                         FS.Close()
                     End If
