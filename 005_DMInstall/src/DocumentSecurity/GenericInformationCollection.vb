@@ -113,10 +113,10 @@ Public Class Documents
         Dim i As Integer
 
         sData = "#PAGEDATA"
-        sData &= "|" & Me.Items.Count.ToString.PadLeft(5, CChar("0"))
+        sData &= "|" & Me.Items.Count.ToString.PadLeft(5, "0"c)
 
         For Each sCurrent In Me.Items
-            sData &= "|PAGE" & sCurrent.Index.ToString.PadLeft(5, CChar("0"))
+            sData &= "|PAGE" & sCurrent.Index.ToString.PadLeft(5, "0"c)
 
             'Loop over flags...
             sData &= "~FLAGS"
@@ -130,8 +130,8 @@ Public Class Documents
             For Each oCurrent In sCurrent.Properties
                 sData += "^" & oCurrent.Name & "=" & oCurrent.Value
             Next
-            sData &= "~IMAGESTART=%IPAGEST" & sCurrent.Index.ToString.PadLeft(10, CChar("0")) & "%"
-            sData &= "~IMAGEEND=%IPAGEND" & sCurrent.Index.ToString.PadLeft(10, CChar("0")) & "%"
+            sData &= "~IMAGESTART=%IPAGEST" & sCurrent.Index.ToString.PadLeft(10, "0"c) & "%"
+            sData &= "~IMAGEEND=%IPAGEND" & sCurrent.Index.ToString.PadLeft(10, "0"c) & "%"
 
         Next
 
