@@ -111,8 +111,7 @@ Public Class File
                 End If
             Next
             If Not bFound Then
-                Dim newItem As New DocumentProperty("Encryption", value)
-                Properties.Add(newItem)
+                Properties.Add(New DocumentProperty("Encryption", value))
             End If
         End Set
     End Property

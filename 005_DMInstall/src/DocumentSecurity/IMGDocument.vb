@@ -4,7 +4,6 @@ Public Class IMGDocument
     Private Shared NewDOCID As String = ""
     Private Shared ReadOnly UIDLock As New Object
     Public Shared Function CreateUID() As String
-        Dim DocumentCOM As New IMGDocument
         SyncLock UIDLock
             Do While LastDOCID = NewDOCID
                 NewDOCID = S_TO_NS(Environment.MachineName) & "." & Now.ToOADate.ToString & "." & Timer.ToString

@@ -190,7 +190,6 @@ Public Class InformationLoader
         Dim sHeader As System.Text.StringBuilder
         Dim sHeaderLength As New System.Text.StringBuilder
 
-        sHeaderLength = New System.Text.StringBuilder
         Dim tDateTime As Date = Now()
         While DateDiff(DateInterval.Second, tDateTime, Now()) < 30
             Try

@@ -1198,7 +1198,6 @@ Repeat:
             Dim ProcessDetails As ProcessStartInfo = New ProcessStartInfo
             Dim InstallerProcess As Process = Nothing
 
-            ProcessDetails = New ProcessStartInfo
             ProcessDetails.FileName = ProgramPath
             ProcessDetails.Arguments = Arguments
             ProcessDetails.CreateNoWindow = True
@@ -1312,7 +1311,6 @@ Repeat:
         'Stage 4 - Install services and shares
 
         Dim CurrentInstall As New InstallState
-        Dim SourceFolder As String = ""
         Dim Disks As DM_Install.ROOT.CIMV2.LogicalDisk.LogicalDiskCollection
         Dim Disk As DM_Install.ROOT.CIMV2.LogicalDisk
         Dim Proot As String

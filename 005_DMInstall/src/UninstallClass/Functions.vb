@@ -122,8 +122,6 @@ Public Class Functions
         Dim pInfo As New ProcessStartInfo
         Dim pInstaller As System.Diagnostics.Process = Nothing
 
-        pInfo = New ProcessStartInfo
-
         pInfo.FileName = ProgramPath
         pInfo.Arguments = Arguments
         pInfo.CreateNoWindow = True
@@ -200,9 +198,6 @@ Public Class Functions
     Private Shared Function Remove_Registry(ByVal CurrentInstall As InstallState) As InstallState
 
         ' Remove the server registry key
-        Dim iState As InstallState.eInstallProgress = InstallState.eInstallProgress.None
-        Dim iResult As InstallState.eInstallState = InstallState.eInstallState.None
-
         'Initialize variables.
         CurrentInstall.Result = 0
         CurrentInstall.LastError = Nothing
@@ -214,17 +209,14 @@ Public Class Functions
             Registry.LocalMachine.DeleteSubKey("Software\GaltaLor Ltd\WinDIP Enterprise\Server")
         Catch ex As Security.SecurityException
             System.IO.File.AppendAllText(CurrentInstall.ServerPath & "Installation Faults.LOG", "Unknown Error" & vbCrLf & ex.ToString & vbCrLf)
-            iResult = InstallState.eInstallState.Fault
             CurrentInstall.Result = -1
             CurrentInstall.LastError = ex
         Catch ex As UnauthorizedAccessException
             System.IO.File.AppendAllText(CurrentInstall.ServerPath & "Installation Faults.LOG", "Unknown Error" & vbCrLf & ex.ToString & vbCrLf)
-            iResult = InstallState.eInstallState.Fault
             CurrentInstall.Result = -1
             CurrentInstall.LastError = ex
         Catch ex As System.IO.IOException
             System.IO.File.AppendAllText(CurrentInstall.ServerPath & "Installation Faults.LOG", "Unknown Error" & vbCrLf & ex.ToString & vbCrLf)
-            iResult = InstallState.eInstallState.Fault
             CurrentInstall.Result = -1
             CurrentInstall.LastError = ex
         Catch ex As Exception
