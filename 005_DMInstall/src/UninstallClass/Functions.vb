@@ -19,7 +19,7 @@ Public Class Functions
         DotNetPath = System.Environment.GetEnvironmentVariable("SYSTEMROOT") & "\Microsoft.net\Framework\v2.0.50727\"
         Startinfo = New System.Diagnostics.ProcessStartInfo
 
-        CurrentInstall.Result = 0
+        CurrentInstall.Result = InstallClass.InstallState.eResult.Success
         CurrentInstall.LastError = Nothing
 
         Startinfo.WorkingDirectory = System.IO.Path.GetTempPath
@@ -41,7 +41,7 @@ Public Class Functions
     End Function
     Private Shared Function RemoveShares(ByVal CurrentInstall As InstallState) As InstallState
         ' Remove old shares and share permissions
-        CurrentInstall.Result = 0
+        CurrentInstall.Result = InstallClass.InstallState.eResult.Success
         CurrentInstall.LastError = Nothing
 
         Try
@@ -57,7 +57,7 @@ Public Class Functions
             ' Only exceptions from RunInstaller land here, including the NullReferenceException it
             ' raises when net cannot be started.
             System.IO.File.AppendAllText(CurrentInstall.ServerPath & "Installation Faults.LOG", "Unknown Error" & vbCrLf & ex.ToString & vbCrLf)
-            CurrentInstall.Result = -1
+            CurrentInstall.Result = InstallClass.InstallState.eResult.Failure
             CurrentInstall.LastError = ex
         End Try
 
@@ -173,7 +173,7 @@ Public Class Functions
     Private Shared Function Stop_Services(ByVal CurrentInstall As InstallState) As InstallState
         Dim oService As ServiceController
 
-        CurrentInstall.Result = 0
+        CurrentInstall.Result = InstallClass.InstallState.eResult.Success
         CurrentInstall.LastError = Nothing
 
         ' Find and stop any running services whose names start with 'WINDIP'.
@@ -187,7 +187,7 @@ Public Class Functions
                 End If
             Catch ex As Exception
                 System.IO.File.AppendAllText(CurrentInstall.ServerPath & "Installation Faults.LOG", "Unknown Error" & vbCrLf & ex.ToString & vbCrLf)
-                CurrentInstall.Result = -1
+                CurrentInstall.Result = InstallClass.InstallState.eResult.Failure
                 CurrentInstall.LastError = New Exception("Failed to stop service [" & oService.DisplayName & "]")
             End Try
         Next
@@ -199,7 +199,7 @@ Public Class Functions
 
         ' Remove the server registry key
         'Initialize variables.
-        CurrentInstall.Result = 0
+        CurrentInstall.Result = InstallClass.InstallState.eResult.Success
         CurrentInstall.LastError = Nothing
 
         Try
@@ -209,15 +209,15 @@ Public Class Functions
             Registry.LocalMachine.DeleteSubKey("Software\GaltaLor Ltd\WinDIP Enterprise\Server")
         Catch ex As Security.SecurityException
             System.IO.File.AppendAllText(CurrentInstall.ServerPath & "Installation Faults.LOG", "Unknown Error" & vbCrLf & ex.ToString & vbCrLf)
-            CurrentInstall.Result = -1
+            CurrentInstall.Result = InstallClass.InstallState.eResult.Failure
             CurrentInstall.LastError = ex
         Catch ex As UnauthorizedAccessException
             System.IO.File.AppendAllText(CurrentInstall.ServerPath & "Installation Faults.LOG", "Unknown Error" & vbCrLf & ex.ToString & vbCrLf)
-            CurrentInstall.Result = -1
+            CurrentInstall.Result = InstallClass.InstallState.eResult.Failure
             CurrentInstall.LastError = ex
         Catch ex As System.IO.IOException
             System.IO.File.AppendAllText(CurrentInstall.ServerPath & "Installation Faults.LOG", "Unknown Error" & vbCrLf & ex.ToString & vbCrLf)
-            CurrentInstall.Result = -1
+            CurrentInstall.Result = InstallClass.InstallState.eResult.Failure
             CurrentInstall.LastError = ex
         Catch ex As Exception
             System.IO.File.AppendAllText(CurrentInstall.ServerPath & "Installation Faults.LOG", "Unknown Error" & vbCrLf & ex.ToString & vbCrLf)
@@ -228,7 +228,7 @@ Public Class Functions
     Private Shared Function Unregister_Services(ByVal CurrentInstall As InstallState) As InstallState
 
         ' Un-install the services
-        CurrentInstall.Result = 0
+        CurrentInstall.Result = InstallClass.InstallState.eResult.Success
         CurrentInstall.LastError = Nothing
 
         CurrentInstall = UninstallService(CurrentInstall, "we_services.exe")
@@ -247,7 +247,7 @@ Public Class Functions
         Dim sError As String
         Dim aFolders() As String
 
-        CurrentInstall.Result = 0
+        CurrentInstall.Result = InstallClass.InstallState.eResult.Success
         CurrentInstall.LastError = Nothing
 
         ' The share is deleted before the folders; its result is ignored.
