@@ -40,11 +40,11 @@ Public Class Functions
     ''' Starts the program hidden, with the temp folder as working directory, and polls every 100 ms
     ''' until it exits. Always returns ""; a program that cannot be started throws.
     ''' </summary>
-    Private Shared Function RunInstaller(ByVal PathToMSIFile As String, ByVal Arguments As String) As String
+    Private Shared Function RunInstaller(ByVal ProgramPath As String, ByVal Arguments As String) As String
         Dim ProcessDetails As System.Diagnostics.ProcessStartInfo = New System.Diagnostics.ProcessStartInfo()
         Dim installProcess As Diagnostics.Process = Nothing
 
-        ProcessDetails.FileName = PathToMSIFile
+        ProcessDetails.FileName = ProgramPath
         ProcessDetails.Arguments = Arguments
         ProcessDetails.CreateNoWindow = True
         ProcessDetails.WorkingDirectory = IO.Path.GetTempPath
